@@ -87,6 +87,8 @@ Class classDTM
             Dim t As New obbeNia.classDTM.dtmTriangle(CInt(lt.v0), CInt(lt.v1), CInt(lt.v2), lt.id)
             t.isActive = True
             t.type = 2
+            ' calculateIso needs v0.z <= v1.z <= v2.z, as Triangulate leaves them.
+            t.sortTriangleVectors(terrainIsoPoints)
             Dim trigg As obbeNia.classDTM.dtmTriangle = t
             triangleDictionary.Add(trigg.id, trigg)
         Next

@@ -146,7 +146,7 @@ Friend Class classDelaunay
         Dim maxy As Double
 
         minx = terrainPoints(0).x
-        miny = terrainPoints(1).y
+        miny = terrainPoints(0).y
         maxx = minx
         maxy = miny
 

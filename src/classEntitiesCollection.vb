@@ -760,7 +760,7 @@ Public Class classEntitiesCollection
                 'create a new layer object
                 Dim lay As New sLayerClass(tempStr(1), CInt(Val(tempStr(2))), tempStr(3))
                 lay.tag = tempStr(0)
-                If tempStr(4).ToUpper <> "ON" Then lay.isLayerFrozen = False
+                If tempStr(4).ToUpper <> "ON" Then lay.isLayerON = False
                 n = CInt(Val(tempStr(5)))
                 ' Only a positive weight overrides the layer's default.
                 If n > 0 Then lay.lineWeight = CShort(n)

@@ -13,6 +13,7 @@ Public Class sHatchType
     Friend fixedScale As Boolean = True
 
     Sub New(Optional ByVal _layer As String = "0", Optional ByVal _color As String = "ByLayer")
+        MyBase.New(_layer, _color)
         layer = _layer
         color = _color
         ' A hatch is always closed, since a fill needs a bounded area.
@@ -20,6 +21,7 @@ Public Class sHatchType
     End Sub
 
     Sub New(ByRef poly As sPolylineType)
+        MyBase.New()
         color = poly.color
         layer = poly.layer
         For Each v In poly.vertex
@@ -183,7 +185,7 @@ Public Class sViewport
         Return New RectangleF(CSng(origin.x), CSng(-origin.y - height), CSng(width), CSng(height))
     End Function
 
-    Public Sub setViewportByPoints(ByVal p1 As Tools.sVertexType, ByVal p2 As Tools.sVertexType)
+    Public Sub setViewportByPoints(ByVal p1 As sVertexType, ByVal p2 As sVertexType)
         ' Any two opposite corners are accepted; min and Abs normalise them to lower-left plus
         ' size.
         origin.x = Math.Min(p1.x, p2.x)

@@ -59,6 +59,14 @@ Public Class sArcType
         Me.endAngle = (360.0R + Me.endAngle) Mod 360.0R
 
     End Sub
+    ''' <summary>
+    ''' The square of side 2 * radius around the centre. Y is its top edge, y + radius, which draw
+    ''' negates to the top edge on screen.
+    ''' </summary>
+    Public Overrides Function getBoundBox() As RectangleF
+        Return New RectangleF(center.x - radius, center.y + radius, 2 * radius, 2 * radius)
+    End Function
+
     Friend Overrides Function draw(ByRef surf As Graphics, ByRef caller As classEntitiesCollection, ByRef scale As Double) As Boolean
         Dim currPen As System.Drawing.Pen = caller.getPenFromAttributes(Me, scale)
 

@@ -122,6 +122,14 @@ Public Class sCircleType
         Return Output
     End Function
 
+    ''' <summary>
+    ''' The square of side 2 * radius around the centre. Y is its top edge, y + radius, which draw
+    ''' negates to the top edge on screen.
+    ''' </summary>
+    Public Overrides Function getBoundBox() As RectangleF
+        Return New RectangleF(center.x - radius, center.y + radius, 2 * radius, 2 * radius)
+    End Function
+
     Friend Overrides Function draw(ByRef surf As System.Drawing.Graphics, ByRef caller As classEntitiesCollection, ByRef scale As Double) As Boolean
         Dim bbR As RectangleF = getBoundBox()
         If isFilled Then

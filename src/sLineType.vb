@@ -168,8 +168,8 @@ Public Class slineType
     ''' includesVertices takes the INCLUDE_* constants.
     ''' </summary>
     Friend Function calcIntersectionWithLineContained(ByRef xLine As slineType,
-                                                      ByVal containedInXlineToo As Boolean,
-                                                      ByVal includesVertices As Integer) As sVertexType
+                                                      Optional ByVal containedInXlineToo As Boolean = False,
+                                                      Optional ByVal includesVertices As Integer = INCLUDE_BOTH) As sVertexType
 
         Dim xpnt As sVertexType = calcIntersectionWithLine(xLine)
         If Not xpnt Is Nothing Then
@@ -200,7 +200,7 @@ Public Class slineType
             End If
             If includesVertices <> 0 Then
                 '
-                ' 0 = INCLUDE_BOTH, (UNUSED)
+                ' 0 = INCLUDE_BOTH, NO CHECK
                 '  1 = INCLUDE_START_ONLY,  INTERSECTION MUST BE DIFFERENT FROM END
                 '  2 = INCLUDE_END_ONLY,        INTERSECTION MUST BE DIFFERENT FROM START
                 '  3 = INCLUDE_NONE,  INTERSECTION MUST BE DIFFERENT FROM BOTH'

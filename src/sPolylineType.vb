@@ -718,7 +718,7 @@ Public Class sPolylineType
         Dim firstVer As sVertexType
         firstVer = New sVertexType(box.X, box.Y + box.Height)
         Dim segFirst As slineType
-        segFirst = New slineType(firstVer, firstVer.themA_deg(angleDeg))
+        segFirst = New slineType(firstVer, firstVer.themA_deg(angleDeg, 1))
         Dim newBlock As sSimpleBlock
         newBlock = New sSimpleBlock(layerName)
 

@@ -82,4 +82,10 @@ Public Class sTopoPointType
     Public Function getPosition() As sVertexType Implements searchableByPosition.getPosition
         Return position
     End Function
+    ''' <summary>
+    ''' A point's box has no size, so the drawing's extents reach exactly to it.
+    ''' </summary>
+    Public Overrides Function getBoundBox() As RectangleF
+        Return New RectangleF(position.x, position.y, 0, 0)
+    End Function
 End Class

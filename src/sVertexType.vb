@@ -260,7 +260,7 @@ Public Class sVertexType
     ''' <param name="check3Dcoincidence">True if we check 3D coincidence, False if we check 2D coincidence</param>
     ''' <param name="precision">Precision withing a range since the point could be considered equal</param>
     ''' <returns>True if the two points are coincident false otherwise</returns>
-    Friend Function checkCoincidence(ByRef otherPoint As sVertexType, ByVal check3Dcoincidence As Boolean, Optional precision As Double = 0.000001) As Boolean
+    Friend Function checkCoincidence(ByRef otherPoint As sVertexType, Optional ByVal check3Dcoincidence As Boolean = False, Optional precision As Double = 0.000001) As Boolean
         Dim dX As Double = Math.Abs(x - otherPoint.x)
         Dim dY As Double = Math.Abs(y - otherPoint.y)
         Dim dZ As Double = Math.Abs(z - otherPoint.z)
