@@ -651,7 +651,10 @@ Class classDTM
         Dim h As Double = p1.z - ht
         If (Math.Abs(dz) < (0.00000001)) Then
             ptout.name = "N/A"
-            getHtpt = ptout
+            ptout.x = p1.x
+            ptout.y = p1.y
+            ptout.z = ht
+            Return ptout
         End If
         ' Linear interpolation along p1-p2. Example: p1.z = 10, p2.z = 12, ht = 11 gives h/dz =
         ' -1/-2 = 0.5, the midpoint.

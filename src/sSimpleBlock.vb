@@ -74,7 +74,7 @@ Public Class sSimpleBlock
             ' A failing entity stops the remaining ones from being drawn in this pass, and the
             ' error is swallowed.
             For Each ent In entities
-                ent.draw(surf, caller, entScale)
+                If caller.shouldDraw(ent) Then ent.draw(surf, caller, entScale)
             Next
         Catch ex As Exception
             'block needs to be regenerated (level indicators)

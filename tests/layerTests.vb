@@ -25,6 +25,33 @@ Public Class layerTests
         End Using
     End Sub
 
+    Private Shared Function pixelsOf(ByVal bmp As Bitmap, ByVal colour As Color) As Integer
+        Dim n As Integer = 0
+        For y As Integer = 0 To bmp.Height - 1
+            For x As Integer = 0 To bmp.Width - 1
+                If bmp.GetPixel(x, y).ToArgb = colour.ToArgb Then n += 1
+            Next
+        Next
+        Return n
+    End Function
+
+    <Fact>
+    Public Sub edgesAndBreaklinesInsideTheTrianglesBlockFollowTheirLayers()
+        Using frm As New mainForm(example("section.xml"))
+            ' Hull edges are cyan (colour 4), breaklines and their markers magenta (colour 6).
+            Dim hullEdges As Integer = pixelsOf(paint(frm), Color.Cyan)
+            Assert.True(hullEdges > 0)
+            Assert.True(pixelsOf(paint(frm), Color.Magenta) > 0)
+            frm.drawingUI.contextMenuMan.getMenuItem("LAYERS").PerformClick()
+            layersPanelCheckBox(frm, "EDGES").Checked = False
+            Assert.Equal(0, pixelsOf(paint(frm), Color.Cyan))
+            layersPanelCheckBox(frm, "EDGES").Checked = True
+            Assert.Equal(hullEdges, pixelsOf(paint(frm), Color.Cyan))
+            layersPanelCheckBox(frm, "BREAKLINES").Checked = False
+            Assert.Equal(0, pixelsOf(paint(frm), Color.Magenta))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub layerFileSetsStateColourAndWeightAndAnUnreadableFileChangesNothing()
         Dim pr As New classProject

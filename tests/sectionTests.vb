@@ -211,6 +211,20 @@ Public Class sectionRuleTests
     End Sub
 
     <Fact>
+    Public Sub aLevelUpperEdgeOnAContourLevelIsItsOwnSegment()
+        Dim dtm As New classDTM With {.fl_DTMcalculated = True}
+        dtm.terrainIsoPoints = terrain(0, 0, 10, 0, 0, 10)
+        dtm.terrainIsoPoints(0).z = 100.2
+        dtm.terrainIsoPoints(1).z = 101
+        dtm.terrainIsoPoints(2).z = 101
+        dtm.triangleDictionary.Add(0, New classDTM.dtmTriangle(0, 1, 2, 0))
+        dtm.calculateIso()
+        Dim seg As classDTM.sIsoSegment = dtm.isoSeg.Single(Function(s) dtm.isoVertex(s.v0).z = 101)
+        Dim ends = {dtm.isoVertex(seg.v0), dtm.isoVertex(seg.v1)}.Select(Function(v) v.x & "," & v.y & "," & v.z)
+        Assert.Equal({"0,10,101", "10,0,101"}, ends)
+    End Sub
+
+    <Fact>
     Public Sub dtmLiteInitializeReportsAnUnknownId()
         Dim lite As New sDtmLite
         For Each id As Integer In {7, 9, 11}
