@@ -199,6 +199,7 @@ Class accessory
                 End Try
 
         End Select
+        pen.Dispose()
     End Sub
 
 End Class

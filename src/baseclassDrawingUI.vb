@@ -65,6 +65,7 @@ Public MustInherit Class baseclassDrawingUI
         e.Graphics.Transform = m
         Me.parentProject.draw(e.Graphics)
         drawing_ExtraPaint(e.Graphics)
+        m.Dispose()
     End Sub
     Private Sub drawing_Resize(ByVal sender As Object, ByVal e As System.EventArgs)
         Me.w_height = Me.picBoxRef.Height
@@ -264,8 +265,8 @@ Public MustInherit Class baseclassDrawingUI
         End If
         new_scale = draw_transform.scale
 
-        ddx = (((w_width + padding) / new_scale) - extW) / 2
-        ddy = (((w_height + padding) / new_scale) - extH) / 2
+        ddx = ((w_width / new_scale) - extW) / 2
+        ddy = ((w_height / new_scale) - extH) / 2
         ' Puts extent.X - ddx at the left edge and extent.Y - ddy at the bottom edge
         ' (w_height), matching the Y flip in translateScreenCoord.
         draw_transform.dx = -(extend.X - ddx) * new_scale

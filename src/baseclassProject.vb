@@ -206,6 +206,7 @@ Public MustInherit Class baseClassProject
         End If
         ' Reached even when drawing failed, because the exception is caught above.
         Me.flag.drawOverlays = flag_oldOverlayFlag
+        g.Dispose()
         Return rx
     End Function
     Friend Function exportViewportAsBitmap(ByVal fname As String, ByVal vport As sViewport, ByVal pixelWidth As Integer, ByVal pixelHeight As Integer) As Boolean
@@ -218,6 +219,7 @@ Public MustInherit Class baseClassProject
             Case ".png"
                 btm.Save(fname, System.Drawing.Imaging.ImageFormat.Png)
         End Select
+        btm.Dispose()
         Return True
     End Function
 #Region "Virtual functions"

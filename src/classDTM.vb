@@ -104,13 +104,13 @@ Class classDTM
     End Sub
 
     ''' <summary>
-    ''' IDs restart at 0 for this batch. Clearing flagDTMInitialized makes the next Triangulate
-    ''' renumber, re-sort and rebuild breaklines.
+    ''' IDs continue after the points already held, so an appended batch gets new keys. Clearing
+    ''' flagDTMInitialized makes the next Triangulate renumber, re-sort and rebuild breaklines.
     ''' </summary>
     Friend Sub importTerrainFromPoints(ByVal pointArray As List(Of sTopoPointType), ByVal append As Boolean)
         If Not append Then terrainIsoPoints.Clear()
 
-        Dim k As Integer = 0
+        Dim k As Integer = terrainIsoPoints.Count
         For Each l As sTopoPointType In pointArray
             Dim j As New sIsoVertex(l)
             j.id = k
@@ -220,13 +220,13 @@ Class classDTM
                     End If
                 End If
             Next
+        Next
 
-            ' add breaklinePairsSource
-            For Each pr As dtmEdge In breaklinePairsSource
-                Dim pairEdge As New dtmEdge(pr.v0, pr.v1)
-                Dim k0 As edgeKey = pairEdge.getKey
-                If Not breakLines.ContainsKey(k0) Then breakLines.Add(k0, pairEdge)
-            Next
+        ' add breaklinePairsSource
+        For Each pr As dtmEdge In breaklinePairsSource
+            Dim pairEdge As New dtmEdge(pr.v0, pr.v1)
+            Dim k0 As edgeKey = pairEdge.getKey
+            If Not breakLines.ContainsKey(k0) Then breakLines.Add(k0, pairEdge)
         Next
         cacheDirty = True
         Return True
@@ -547,6 +547,7 @@ Class classDTM
                 surf.DrawLine(isoPen, isoVertex(ln.v0).convert2screenPointF(), isoVertex(ln.v1).convert2screenPointF())
             Next
         End If
+        isoPen.Dispose()
     End Sub
 
     ''' <summary>
@@ -624,6 +625,8 @@ Class classDTM
             dtmBlock.addPolyline(bndry)
         End If
         dtmBlock.addSimpleBlock(triangleEntities)
+        trigPen.Dispose()
+        trigBrush.Dispose()
         cacheDirty = False
     End Sub
 
@@ -666,19 +669,19 @@ Class classDTM
 
     ''' <summary>
     ''' Example: 12.3 with interval 0.5 gives 12.0 + 0.5 = 12.5. An exact multiple such as 12.0 also
-    ''' gives 12.5.
+    ''' gives 12.5. The remainder is taken upward from the multiple below, so -12.3 gives -12.0.
     ''' </summary>
     Public Function getAboveIsoHt(ByVal ht As Double, ByVal isodiastash As Double) As Double
-        Dim aboveHt As Double = ht - (ht Mod isodiastash) + isodiastash
+        Dim aboveHt As Double = ht - (((ht Mod isodiastash) + isodiastash) Mod isodiastash) + isodiastash
         Return aboveHt
     End Function
 
     ''' <summary>
-    ''' Truncates to the interval and then rounds to two decimals. Example: 13.8 with interval 0.5
-    ''' gives 13.5.
+    ''' Goes down to the interval and then rounds to two decimals. Example: 13.8 with interval 0.5
+    ''' gives 13.5, and -13.8 gives -14.0.
     ''' </summary>
     Public Function getBelowIsoHt(ByVal ht As Double, ByVal isodiastash As Double) As Double
-        Dim aboveHt As Double = Convert.ToInt32(((ht - (ht Mod isodiastash)) * 100)) / 100
+        Dim aboveHt As Double = Convert.ToInt32(((ht - (((ht Mod isodiastash) + isodiastash) Mod isodiastash)) * 100)) / 100
         Return aboveHt
     End Function
 
@@ -737,30 +740,30 @@ Class classDTM
         trigstr &= "  8" & outstr
         trigstr &= "3D_TRIANGLES" & outstr
         trigstr &= " 10" & outstr
-        trigstr &= terrainIsoPoints(delaunyTriangulator.triangles(triangleNo).v0).x.ToString & outstr
+        trigstr &= terrainIsoPoints(delaunyTriangulator.triangles(triangleNo).v0).x.ToString(CultureInfo.InvariantCulture) & outstr
         trigstr &= " 20" & outstr
-        trigstr &= terrainIsoPoints(delaunyTriangulator.triangles(triangleNo).v0).y.ToString & outstr
+        trigstr &= terrainIsoPoints(delaunyTriangulator.triangles(triangleNo).v0).y.ToString(CultureInfo.InvariantCulture) & outstr
         trigstr &= " 30" & outstr
-        trigstr &= terrainIsoPoints(delaunyTriangulator.triangles(triangleNo).v0).z.ToString & outstr
+        trigstr &= terrainIsoPoints(delaunyTriangulator.triangles(triangleNo).v0).z.ToString(CultureInfo.InvariantCulture) & outstr
         trigstr &= " 11" & outstr
-        trigstr &= terrainIsoPoints(delaunyTriangulator.triangles(triangleNo).v1).x.ToString & outstr
+        trigstr &= terrainIsoPoints(delaunyTriangulator.triangles(triangleNo).v1).x.ToString(CultureInfo.InvariantCulture) & outstr
         trigstr &= " 21" & outstr
-        trigstr &= terrainIsoPoints(delaunyTriangulator.triangles(triangleNo).v1).y.ToString & outstr
+        trigstr &= terrainIsoPoints(delaunyTriangulator.triangles(triangleNo).v1).y.ToString(CultureInfo.InvariantCulture) & outstr
         trigstr &= " 31" & outstr
-        trigstr &= terrainIsoPoints(delaunyTriangulator.triangles(triangleNo).v1).z.ToString & outstr
+        trigstr &= terrainIsoPoints(delaunyTriangulator.triangles(triangleNo).v1).z.ToString(CultureInfo.InvariantCulture) & outstr
         trigstr &= " 12" & outstr
-        trigstr &= terrainIsoPoints(delaunyTriangulator.triangles(triangleNo).v2).x.ToString & outstr
+        trigstr &= terrainIsoPoints(delaunyTriangulator.triangles(triangleNo).v2).x.ToString(CultureInfo.InvariantCulture) & outstr
         trigstr &= " 22" & outstr
-        trigstr &= terrainIsoPoints(delaunyTriangulator.triangles(triangleNo).v2).y.ToString & outstr
+        trigstr &= terrainIsoPoints(delaunyTriangulator.triangles(triangleNo).v2).y.ToString(CultureInfo.InvariantCulture) & outstr
         trigstr &= " 32" & outstr
-        trigstr &= terrainIsoPoints(delaunyTriangulator.triangles(triangleNo).v2).z.ToString & outstr
+        trigstr &= terrainIsoPoints(delaunyTriangulator.triangles(triangleNo).v2).z.ToString(CultureInfo.InvariantCulture) & outstr
         ' A 3DFACE needs four corners. A triangle repeats the third corner as the fourth.
         trigstr &= " 13" & outstr
-        trigstr &= terrainIsoPoints(delaunyTriangulator.triangles(triangleNo).v2).x.ToString & outstr
+        trigstr &= terrainIsoPoints(delaunyTriangulator.triangles(triangleNo).v2).x.ToString(CultureInfo.InvariantCulture) & outstr
         trigstr &= " 23" & outstr
-        trigstr &= terrainIsoPoints(delaunyTriangulator.triangles(triangleNo).v2).y.ToString & outstr
+        trigstr &= terrainIsoPoints(delaunyTriangulator.triangles(triangleNo).v2).y.ToString(CultureInfo.InvariantCulture) & outstr
         trigstr &= " 33" & outstr
-        trigstr &= terrainIsoPoints(delaunyTriangulator.triangles(triangleNo).v2).z.ToString & outstr
+        trigstr &= terrainIsoPoints(delaunyTriangulator.triangles(triangleNo).v2).z.ToString(CultureInfo.InvariantCulture) & outstr
         Return trigstr
     End Function
 

@@ -150,7 +150,7 @@ Friend Class classDelaunay
         maxx = minx
         maxy = miny
 
-        For i = 1 To terrainPoints.Count - 2
+        For i = 1 To vertexCount
             If terrainPoints(i).x < minx Then minx = terrainPoints(i).x
             If terrainPoints(i).x > maxx Then maxx = terrainPoints(i).x
             If terrainPoints(i).y < miny Then miny = terrainPoints(i).y

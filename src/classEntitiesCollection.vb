@@ -115,14 +115,14 @@ Public Class classEntitiesCollection
         'This sub applies Autocad linetypes to the pen
 
         Dim thislinetype As String
-        ' For "ByLayer" this looks up the entity's own layer even when isBlock is set. A layer
-        ' flagged with the default linetype gets no dash.
+        ' For "ByLayer" this looks up the block's layer when isBlock is set, as colour and weight
+        ' do. A layer flagged with the default linetype gets no dash.
         If ent.lineType = "ByLayer" Then
-            Dim lay As sLayerClass = getLayer(ent.layer, True)
+            Dim lay As sLayerClass = getLayer(If(isBlock, blockLayer, ent.layer), True)
             If lay.flagDefaultLinetype Then
                 Return False
             End If
-            thislinetype = getLayer(ent.layer, True).linetype
+            thislinetype = lay.linetype
         Else
             thislinetype = ent.lineType
         End If
@@ -159,7 +159,11 @@ Public Class classEntitiesCollection
 
     Public Function getTextureBrushFromAttributes(ent As sHatchType, Optional baseScale As Double = 1.0) As TextureBrush
         Dim dpen As New Pen(Color.FromArgb(ent.fillAlpha, sg_helper.getDXFcolor(CInt(ent.fillColor))))
-        Dim tb As New TextureBrush(getTextureFromName(ent.pattern, dpen))
+        Dim tile As Bitmap = getTextureFromName(ent.pattern, dpen)
+        ' The brush keeps its own copy of the tile.
+        Dim tb As New TextureBrush(tile)
+        tile.Dispose()
+        dpen.Dispose()
         Dim scale As Double
         ' With fixedScale set, the pattern is divided by the view scale. For example, textureScale
         ' 2 at baseScale 4 gives a tile scale of 0.5.
@@ -188,6 +192,7 @@ Public Class classEntitiesCollection
                 g.DrawLine(drPen, 5, 5, 15, 15)
                 g.DrawLine(drPen, 15, 5, 5, 15)
         End Select
+        g.Dispose()
         Return tx
     End Function
 
@@ -412,12 +417,14 @@ Public Class classEntitiesCollection
                         Else
                             surf.DrawString(ent.name, dfont, Brushes.GreenYellow, CSng(ent.position.x), CSng(-ent.position.y - 12 / textscale))
                             If f_drawPtHt Then surf.DrawString(ent.position.z.ToString, dfont, Brushes.Orange, CSng(ent.position.x), -CSng(ent.position.y))
-                            surf.DrawString(ent.pcode, dfont, Brushes.Blue, CSng(ent.position.x), CSng(-ent.position.y + 12 / textscale))
+                            If f_drawPtCode Then surf.DrawString(ent.pcode, dfont, Brushes.Blue, CSng(ent.position.x), CSng(-ent.position.y + 12 / textscale))
                         End If
                         surf.DrawLine(ptPen, ent.position.convert2offsetScreenPointF(slen, slen), ent.position.convert2offsetScreenPointF(-slen, -slen))
                         surf.DrawLine(ptPen, ent.position.convert2offsetScreenPointF(slen, -slen), ent.position.convert2offsetScreenPointF(-slen, slen))
                     End If
                 Next
+                ptPen.Dispose()
+                dfont.Dispose()
             Else
                 ' At this zoom no text is drawn. Each point gets only a 5-unit horizontal tick,
                 ' red for stations, and there is no visibility test.
@@ -730,12 +737,12 @@ Public Class classEntitiesCollection
     ''' </summary>
     Friend Function importLayersFromFileToCollection(filename As String) As Collection
 
+        Dim cmdFile As IO.StreamReader = Nothing
         Try
             Dim outcoll As New Collection
             Const nfields As Integer = 5
 
             Dim tempStr() As String
-            Dim cmdFile As IO.StreamReader
             Dim stLine As String
             cmdFile = New IO.StreamReader(filename)
             Dim fields(nfields - 1) As String
@@ -753,6 +760,8 @@ Public Class classEntitiesCollection
                 If tempStr.Length = 1 Then
                     tempStr = stLine.Split(vbTab)
                 End If
+                ' A blank or short line holds no layer and is skipped.
+                If tempStr.Length < 6 Then Continue While
                 For count = 0 To tempStr.Length - 1
                     tempStr(count) = tempStr(count).Trim
                 Next
@@ -772,6 +781,7 @@ Public Class classEntitiesCollection
             cmdFile.Close()
             Return outcoll
         Catch ex As Exception
+            If cmdFile IsNot Nothing Then cmdFile.Close()
             Return Nothing
         End Try
 

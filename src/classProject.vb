@@ -102,9 +102,9 @@ Public Class classProject
         Return section.exportToXML(filename)
     End Function
 
-    Friend Sub saveDTM(ByVal filename As String)
-        dtm.generateDTMlite().exportToXML(filename)
-    End Sub
+    Friend Function saveDTM(ByVal filename As String) As Boolean
+        Return dtm.generateDTMlite().exportToXML(filename)
+    End Function
 
     ''' <summary>
     ''' One 3DFACE per triangle of the last triangulation, then the topo points' labels. A model

@@ -82,11 +82,11 @@ Public Class classTrigonizer
                 For si = 0 To limSeg
                     Dim si1 = obj.getSegmentFromIndex(si)
                     Dim limB As Integer = breakSurface.maxVertex - 1
-                    If obj.closed Then
+                    If breakSurface.closed Then
                         limB += 1
                     End If
 
-                    For i = 0 To breakSurface.maxVertex - 1
+                    For i = 0 To limB
                         Dim si2 = breakSurface.getSegmentFromIndex(i)
                         Dim pint = si1.calcIntersectionWithLineContained(si2, True, 3)
                         ' Nothing means the two segments do not meet; only real crossings become
@@ -122,7 +122,7 @@ Public Class classTrigonizer
             ' The last line falls on the right edge only when the width is a multiple of the step:
             ' Left 0, Width 10 and stepV 3 give x = 0, 3, 6, 9.
             For x = rectBound.Left To rectBound.Left + rectBound.Width Step stepV
-                Dim horSE As slineType = New slineType(x, rectBound.Bottom, x, rectBound.Bottom + rectBound.Height, "0", "ByLayer")
+                Dim horSE As slineType = New slineType(x, rectBound.Top, x, rectBound.Bottom, "0", "ByLayer")
 
                 'intersezioni tra poliilinea e segmento orizzontale
                 Dim pointsInt As List(Of sVertexType) = gsurface.calcIntersectPointsWithLine(horSE)
@@ -140,7 +140,7 @@ Public Class classTrigonizer
         For Each vsurface As slineType In generatorSurfacesVertical
             For y = rectBound.Y To rectBound.Y + rectBound.Height Step stepZ
 
-                Dim vertSE As slineType = New slineType(rectBound.X, y, rectBound.Y + rectBound.X + rectBound.Width, y, "0", "ByLayer")
+                Dim vertSE As slineType = New slineType(rectBound.X, y, rectBound.X + rectBound.Width, y, "0", "ByLayer")
                 ' A single line meets a scan line at most once; Nothing means no crossing.
                 Dim vInt = vsurface.calcIntersectionWithLineContained(vertSE, False, 3)
                 If Not vInt Is Nothing Then
@@ -367,7 +367,7 @@ Public Class classTrigonizer
                 If firstArray(i).position.checkCoincidence(secondArray(j).position, False, 0.000001) Then
 
                     ' Only the second list loses elements; firstArray is never changed.
-                    toDel.Add(j)
+                    If Not toDel.Contains(j) Then toDel.Add(j)
                     checkDuplicatePointsTwoArrays = True
 
                 End If

@@ -206,10 +206,10 @@ Public Class deepSectionGenerator
         ' αρχή του περιγράμματος το πρώτο σημείο της λίστας
         ' ****************************************
         If expectedVertexList.Count > 0 Then
-            ' The walk starts from the first point as listed, not from the leftmost. Sorted points
-            ' whose x is not greater than the current x only raise its height.
-            sourceX = expectedVertexList(0).position.x
-            sourceY = expectedVertexList(0).position.y
+            ' The walk starts from the leftmost point. Sorted points whose x is not greater than
+            ' the current x only raise its height.
+            sourceX = expectedVertexList(expectedVertexListIndices(0)).position.x
+            sourceY = expectedVertexList(expectedVertexListIndices(0)).position.y
         End If
         ' ****************************************
 
@@ -399,10 +399,9 @@ Public Class deepSectionGenerator
         Try
             Dim writer As System.Xml.Serialization.XmlSerializer = New System.Xml.Serialization.XmlSerializer(Me.GetType)
 
-            Dim file As New System.IO.StreamWriter(filename)
-
-            writer.Serialize(file, Me)
-            file.Close()
+            Using file As New System.IO.StreamWriter(filename)
+                writer.Serialize(file, Me)
+            End Using
 
             Return True
 
@@ -421,12 +420,11 @@ Public Class deepSectionGenerator
             ' Returns Nothing on any error, so callers have to check the result before using it.
             Dim reader As System.Xml.Serialization.XmlSerializer = New System.Xml.Serialization.XmlSerializer(GetType(deepSectionGenerator))
 
-            Dim file As New System.IO.StreamReader(filename)
-            Dim overview As deepSectionGenerator = CType(reader.Deserialize(file), deepSectionGenerator)
+            Using file As New System.IO.StreamReader(filename)
+                Dim overview As deepSectionGenerator = CType(reader.Deserialize(file), deepSectionGenerator)
 
-            file.Close()
-
-            Return overview
+                Return overview
+            End Using
 
         Catch ex As Exception
             Beep()

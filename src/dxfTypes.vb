@@ -237,10 +237,12 @@ Public Class sViewport
         End If
     End Function
 
-    Friend Sub move(ByVal dx As Double, ByVal dy As Double, ByVal dz As Double)
+    Friend Overrides Sub move(ByVal dx As Double, ByVal dy As Double, ByVal dz As Double)
         position.x += dx
         position.y += dy
         position.z += dz
+        ' The frame is drawn from origin, so it moves as well.
+        origin.move(dx, dy, dz)
     End Sub
 
 End Class
@@ -661,8 +663,8 @@ Public Class sLinearDimension
 
         lineOff = jag.calcOffset(dimOffset)
 
-        ' The box is computed once and cached in boundBox. It covers only the offset dimension
-        ' line, not the extension lines or text.
+        ' The box is cached in boundBox until the dimension is moved or rotated. It covers only
+        ' the offset dimension line, not the extension lines or text.
         If boundBox = Nothing Then
             Dim B = New RectangleF
             B.X = CSng(Math.Min(lineOff.vertex(0).x, lineOff.vertex(1).x))
@@ -692,6 +694,8 @@ Public Class sLinearDimension
         For Each v In vertex
             v.move(dx, dy, dz)
         Next
+        cacheDirty = True
+        boundBox = Nothing
     End Sub
 
     Friend Overrides Sub rotateDeg(ByVal angleDeg As Double)
@@ -699,6 +703,7 @@ Public Class sLinearDimension
             v.rotateDeg(angleDeg)
         Next
         cacheDirty = True
+        boundBox = Nothing
     End Sub
 
     Public Function setOffsetFromThroughPoint(ByRef throughVertex As sVertexType, ByVal extraOffset As Double) As Double
@@ -825,7 +830,7 @@ Public Class sLinearDimension
                 Dim p2 As sVertexType = p1.themA_deg(ang2 - 30, sz * 0.66)
                 Dim p3 As sVertexType = dimMidPoint.themA_deg(ang2 - 90, sz)
                 Dim p4 As sVertexType = p3.themA_deg(ang2 + 150, sz * 0.66)
-                Dim poly As New sPolylineType("DIMENSIONS", "ByLayer")
+                Dim poly As New sPolylineType(layer, "ByLayer")
                 poly.addVertex(ln1.vertex(0))
                 poly.addVertex(p1)
                 poly.addVertex(p2)

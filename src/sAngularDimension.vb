@@ -82,8 +82,9 @@ Public Class sAngularDimension
         With side
             .color = Me.color
             .layer = Me.layer
-            ' The arc is centered on the vertex, with radius dimOffset, between the two rays.
-            .definebyCenterAndPoints(Me.angleVertex, dimOffset, Me.ray1Vertex, Me.ray2Vertex, True)
+            ' The arc is centered on the vertex, with radius dimOffset, between the two rays. It
+            ' runs clockwise from the first ray, or from the second when counterclockwise.
+            .definebyCenterAndPoints(Me.angleVertex, dimOffset, If(orientation = AD_orientation_COUNTERCLOCKWISE, Me.ray2Vertex, Me.ray1Vertex), If(orientation = AD_orientation_COUNTERCLOCKWISE, Me.ray1Vertex, Me.ray2Vertex), True)
         End With
 
         arcs.Add(side)
@@ -97,9 +98,9 @@ Public Class sAngularDimension
         If Me.textOverride IsNot Nothing Then
             textvalue = Me.textOverride
         Else
-            ' Rounds to textDecimals, but the format always shows one decimal. For example, 30.456
-            ' becomes 30.46 and is shown as "30.5°".
-            textvalue = String.Format("{0:0.0}°", Math.Round(dimAngle, Me.textDecimals))
+            ' Shows textDecimals decimals. For example, 30.456 with 2 decimals is shown as
+            ' "30.46°".
+            textvalue = String.Format("{0:F" & Me.textDecimals & "}°", Math.Round(dimAngle, Me.textDecimals))
         End If
 
         If side.startAngle < side.endAngle Then
@@ -113,9 +114,9 @@ Public Class sAngularDimension
         Dim a1 As Double = Me.angleVertex.ThemBproper(Me.ray1Vertex).getAngleDeg
         Dim a2 As Double = Me.angleVertex.ThemBproper(Me.ray2Vertex).getAngleDeg
 
-        ' delta is the mean of the two ray angles. For example, a1 10 and a2 70 give 40, and a1
-        ' 350 with a2 10 give 180.
-        Dim delta As Double = a1 + (a2 - a1) / 2
+        ' delta is the direction of the middle of the measured arc, whose start is at 270 -
+        ' startAngle. For example, a1 10 and a2 70 give 40, and a1 350 with a2 10 give 0.
+        Dim delta As Double = (630 - side.startAngle + dimAngle / 2) Mod 360
         Dim trot As Double = 360 - delta
 
         Dim tempOff = Me.dimOffset + 0.3 * Me.textHeight

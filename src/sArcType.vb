@@ -45,9 +45,9 @@ Public Class sArcType
         ' centerPt is stored, not copied, so later changes to it move the arc.
         Me.center = centerPt
         Me.radius = arcRadius
-        ' If the end plus the sweep would pass 360, the sweep runs backwards. s=300, e=350 gives
-        ' sweep 50 and end 250.
-        If eAngle + sweep_angle > 360.0R Then
+        ' If the end plus the sweep would pass 360, or the order is kept and the end lies past the
+        ' start, the sweep runs backwards. s=300, e=350 gives sweep 50 and end 250.
+        If eAngle + sweep_angle > 360.0R Or (keeporder And eAngle > sAngle) Then
             Me.startAngle = sAngle
             Me.endAngle = sAngle - sweep_angle
         Else

@@ -144,6 +144,7 @@ Public Class sCircleType
                 ' flipped.
                 myPath.AddEllipse(CSng(center.x - smallRadius), -CSng(center.y + smallRadius), smallRadius * 2, smallRadius * 2)
                 surf.FillPath(cBrush, myPath)
+                myPath.Dispose()
             Else
                 surf.FillEllipse(cBrush, bbR.X, -bbR.Y, bbR.Width, bbR.Height)
             End If

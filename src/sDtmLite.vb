@@ -124,19 +124,20 @@ Public Class sDtmLite
     ''' <summary>
     ''' H μέθοδος αποθηκεύει ως xml το DTM object. Ιδιαίτερα χρήσιμο για exports
     ''' </summary>
-    Friend Sub exportToXML(ByVal filename As String)
+    Friend Function exportToXML(ByVal filename As String) As Boolean
         Try
             Dim fstream As System.Xml.Serialization.XmlSerializer = New System.Xml.Serialization.XmlSerializer(Me.GetType)
-            Dim file As New System.IO.StreamWriter(filename)
-
-            fstream.Serialize(file, Me)
-            file.Close()
+            Using file As New System.IO.StreamWriter(filename)
+                fstream.Serialize(file, Me)
+            End Using
+            Return True
 
         Catch ex As Exception
             Beep()
+            Return False
         End Try
 
-    End Sub
+    End Function
 
 
     ''' <summary>
@@ -145,10 +146,10 @@ Public Class sDtmLite
     Friend Function importFromXML(ByVal filename As String) As Boolean
         Try
             Dim reader As System.Xml.Serialization.XmlSerializer = New System.Xml.Serialization.XmlSerializer(Me.GetType)
-            Dim file As New System.IO.StreamReader(filename)
-            Dim dtm = CType(reader.Deserialize(file), sDtmLite)
-
-            file.Close()
+            Dim dtm As sDtmLite
+            Using file As New System.IO.StreamReader(filename)
+                dtm = CType(reader.Deserialize(file), sDtmLite)
+            End Using
 
             ' initialized is left as it was and the ids are not renumbered, so initialize is still
             ' needed when the file holds ids that are not positions.

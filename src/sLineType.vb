@@ -44,8 +44,9 @@ Public Class slineType
         length = vertex(0).distanceToVertex(vertex(1))
     End Function
     Public Overrides Function getBoundBox() As System.Drawing.RectangleF
-        ' The box is computed once and then cached. For (0,0)-(3,4) it is X 0, Y 0, W 3, H 4. A
-        ' box equal to RectangleF.Empty counts as not yet computed.
+        ' The box is cached until the line is moved, rotated, re-pointed or extended. For
+        ' (0,0)-(3,4) it is X 0, Y 0, W 3, H 4. A box equal to RectangleF.Empty counts as not yet
+        ' computed.
         If boundBox = Nothing Then
             Dim bbox As New System.Drawing.RectangleF
 
@@ -107,7 +108,7 @@ Public Class slineType
         equEl = (p0y - p1y) * (p2x - p1x) - (p2y - p1y) * (p0x - p1x)
         If equEl > tolerance Then
             Return -1
-        ElseIf equEl > -tolerance And equEl < tolerance Then
+        ElseIf equEl >= -tolerance And equEl <= tolerance Then
             Return 0
         Else
             Return 1
@@ -116,7 +117,7 @@ Public Class slineType
 
     ''' <summary>
     ''' Start point uses group codes 10/20/30 and end point 11/21/31. The layer goes under code 8.
-    ''' Numbers follow the current culture.
+    ''' Numbers are written with a point as decimal separator, whatever the culture.
     ''' </summary>
     Public Overloads Function toDXF() As String
         Dim cc, outS As String
@@ -124,12 +125,12 @@ Public Class slineType
         outS = ""
         outS = outS & "  0" & cc & "LINE" & cc
         outS = outS & "  8" & cc & Me.layer & cc
-        outS = outS & "  10" & cc & vertex(0).x.ToString & cc
-        outS = outS & "  20" & cc & vertex(0).y.ToString & cc
-        outS = outS & "  30" & cc & vertex(0).z.ToString & cc
-        outS = outS & "  11" & cc & vertex(1).x.ToString & cc
-        outS = outS & "  21" & cc & vertex(1).y.ToString & cc
-        outS = outS & "  31" & cc & vertex(1).z.ToString & cc
+        outS = outS & "  10" & cc & vertex(0).x.ToString(CultureInfo.InvariantCulture) & cc
+        outS = outS & "  20" & cc & vertex(0).y.ToString(CultureInfo.InvariantCulture) & cc
+        outS = outS & "  30" & cc & vertex(0).z.ToString(CultureInfo.InvariantCulture) & cc
+        outS = outS & "  11" & cc & vertex(1).x.ToString(CultureInfo.InvariantCulture) & cc
+        outS = outS & "  21" & cc & vertex(1).y.ToString(CultureInfo.InvariantCulture) & cc
+        outS = outS & "  31" & cc & vertex(1).z.ToString(CultureInfo.InvariantCulture) & cc
 
         toDXF = outS
 
@@ -142,6 +143,7 @@ Public Class slineType
         vertex(1).x = pp2.position.x
         vertex(1).y = pp2.position.y
         vertex(1).z = pp2.position.z
+        boundBox = Nothing
     End Sub
     Public Sub setFromPoints(pp1 As sVertexType, pp2 As sVertexType)
         vertex(0).x = pp1.x
@@ -151,6 +153,7 @@ Public Class slineType
         vertex(1).x = pp2.x
         vertex(1).y = pp2.y
         vertex(1).z = pp2.z
+        boundBox = Nothing
     End Sub
     ''' <summary>
     ''' The result is not checked against the segment ends here; calcIntersectionWithLineContained
@@ -262,6 +265,8 @@ Public Class slineType
             Else
                 Me.vertex(1) = xpnt
             End If
+            boundBox = Nothing
+            Return True
 
         Else
             Return False
@@ -357,11 +362,13 @@ Public Class slineType
         For Each v As sVertexType In Me.vertex
             v.move(dx, dy, dz)
         Next
+        boundBox = Nothing
     End Sub
     Friend Overrides Sub rotateDeg(angleDeg As Double)
         For Each v As sVertexType In Me.vertex
             v.rotateDeg(angleDeg)
         Next
+        boundBox = Nothing
     End Sub
     ''' <summary>
     ''' Drawing errors are swallowed, so one bad line does not stop the rest.

@@ -65,10 +65,12 @@ Class sPointerType
                 Dim l As Double = 50 / transform.scale
                 surf.DrawLine(pen, New PointF(X - l, -Y), New PointF(X + l, -Y))
                 surf.DrawLine(pen, New PointF(X, -Y - l), New PointF(X, -Y + l))
+                pen.Dispose()
             Case sPointerWidget.PICKBOX
                 Dim pen As New Pen(Brushes.Cyan, 1 / transform.scale)
                 Dim l As Double = 17 / transform.scale
                 surf.DrawRectangles(pen, {New RectangleF(X - l / 2, -Y - l / 2, l, l)})
+                pen.Dispose()
         End Select
 
         If snapped Then
@@ -83,6 +85,7 @@ Class sPointerType
                     Catch ex As Exception
 
                     End Try
+                    pen.Dispose()
                 Case sPointerType.sSnapType.POINT
                     Dim pen As New Pen(Brushes.Blue, 2 / transform.scale)
                     Dim l As Double = 5 / transform.scale
@@ -92,6 +95,7 @@ Class sPointerType
                     Catch ex As Exception
 
                     End Try
+                    pen.Dispose()
                 Case sPointerType.sSnapType.INCLINOMETER    '- pomiar inclinacji addition
                     Dim pen As New Pen(Brushes.Blue, 2 / transform.scale)
                     Dim l As Double = 15 / transform.scale
@@ -104,6 +108,7 @@ Class sPointerType
                     Catch ex As Exception
 
                     End Try
+                    pen.Dispose()
             End Select
         End If
 

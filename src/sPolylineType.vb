@@ -511,7 +511,8 @@ Public Class sPolylineType
             nver = Me.maxVertex - 1
         End If
         For v As Integer = 0 To nver
-            If v < nver Then
+            ' Only a closed polyline's last segment runs back to vertex 0.
+            If v < nver Or Not closed Then
                 segPoly = New slineType(vertex(v), vertex(v + 1))
             Else
                 segPoly = New slineType(vertex(v), vertex(0))
@@ -535,6 +536,8 @@ Public Class sPolylineType
                 cont += 1
             End If
         Next
+        ' A single piece means the line crossed nothing.
+        If res.Count = 1 Then res.Clear()
         If res.Count = 0 Then
             res.Add(Me)
             Return res
@@ -695,6 +698,7 @@ Public Class sPolylineType
         End Set
     End Property
     Public Sub render()
+        If polylinePath IsNot Nothing Then polylinePath.Dispose()
         polylinePath = New Drawing2D.GraphicsPath
         Dim seg As sPolySegmentType
         For i As Integer = 0 To vertex.Count - 2

@@ -96,8 +96,8 @@ Public Class sSimpleBlock
         rect.addVertex(New sVertexType(x, y + height, 0))
         rect.closed = True
 
-        ' Because keepLayer is not passed, layerName is replaced here by the block layer.
-        Me.addEntity(rect)
+        ' keepLayer is passed, so the rectangle stays on layerName.
+        Me.addEntity(rect, True)
 
         Return rect
 

@@ -33,8 +33,8 @@ Public Class sTopoPointType
     End Function
     ''' <summary>
     ''' Writes two TEXT entities of height 0.5. The first is the name at the point on layer
-    ''' ONOM_SHM. The second is the elevation, one unit lower, on layer HT. Numbers go through
-    ''' Double.ToString, so they follow the current culture's decimal separator.
+    ''' ONOM_SHM. The second is the elevation, one unit lower, on layer HT. Coordinates are
+    ''' written with a point as decimal separator, whatever the culture.
     ''' </summary>
     Public Overloads Function toDXF() As String
         Dim cc, outS As String
@@ -42,18 +42,18 @@ Public Class sTopoPointType
         outS = ""
         outS = outS & "  0" & cc & "TEXT" & cc
         outS = outS & "  8" & cc & "ONOM_SHM" & cc
-        outS = outS & " 10" & cc & Me.position.x.ToString & cc
-        outS = outS & " 20" & cc & Me.position.y.ToString & cc
-        outS = outS & " 30" & cc & Me.position.z.ToString & cc
+        outS = outS & " 10" & cc & Me.position.x.ToString(CultureInfo.InvariantCulture) & cc
+        outS = outS & " 20" & cc & Me.position.y.ToString(CultureInfo.InvariantCulture) & cc
+        outS = outS & " 30" & cc & Me.position.z.ToString(CultureInfo.InvariantCulture) & cc
         outS = outS & " 40" & cc & "0.5" & cc
         outS = outS & "  1" & cc & " " & Me.name & cc
 
         outS = outS & "  0" & cc & "TEXT" & cc
         outS = outS & "  8" & cc & "HT" & cc
-        outS = outS & " 10" & cc & Me.position.x.ToString & cc
+        outS = outS & " 10" & cc & Me.position.x.ToString(CultureInfo.InvariantCulture) & cc
         ' A point at y = 100 gets its elevation label at y = 99.
-        outS = outS & " 20" & cc & (Me.position.y - 1).ToString & cc
-        outS = outS & " 30" & cc & Me.position.z.ToString & cc
+        outS = outS & " 20" & cc & (Me.position.y - 1).ToString(CultureInfo.InvariantCulture) & cc
+        outS = outS & " 30" & cc & Me.position.z.ToString(CultureInfo.InvariantCulture) & cc
         outS = outS & " 40" & cc & "0.5" & cc
         outS = outS & "  1" & cc & Me.position.z.ToString & cc
         toDXF = outS

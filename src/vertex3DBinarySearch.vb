@@ -156,14 +156,17 @@ Class vertex3DBinarySearch
     End Function
 
     ''' <summary>
-    ''' Returns point ids in sorted order, from the first match of startTarget up to endTarget +
-    ''' tolerance. A hitList of Nothing means no filter, while an empty hitList filters out
-    ''' every point. hitList is only read.
+    ''' Returns point ids in sorted order, from the first match of startTarget (or the first value
+    ''' above it) up to endTarget + tolerance. A hitList of Nothing means no filter, while an
+    ''' empty hitList filters out every point. hitList is only read.
     ''' </summary>
     Friend Function findAllMatchingIndexRange(startTarget As Double, endTarget As Double, coordindex As Integer, ByRef hitList As List(Of Integer), Optional tolerance As Double = 0.0001) As List(Of Integer)
         'use binary search to find the first matching point index on the given coordinate
         Dim hitListRange As New List(Of Integer)
         Dim firstIndex = findFirstMatchingIndex(startTarget, coordindex, tolerance)
+        ' With no value at startTarget the range starts at the first value above it, if that is
+        ' still within endTarget.
+        If firstIndex = -1 Then firstIndex = Enumerable.Range(0, sortedX.Count).Where(Function(i) getXYZsortedVal(i, coordindex) > startTarget And getXYZsortedVal(i, coordindex) <= endTarget + tolerance).DefaultIfEmpty(-1).First()
 
         If firstIndex > -1 Then
             'check if the found firstIndex is within the last available hitList values

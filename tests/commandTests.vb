@@ -96,3 +96,67 @@ Public Class commandTests
         Assert.Equal({10.0, 10.0}, {ents.points.Single.position.x, ents.points.Single.position.y})
     End Sub
 End Class
+
+''' <summary>
+''' The rules of the entities that the commands draw: lines, polylines, dimensions and viewports.
+''' </summary>
+Public Class entityRuleTests
+    <Fact>
+    Public Sub aLineTellsItsSideAndKeepsItsBoxAndExtensionTrue()
+        Dim line As New slineType(0, 0, 4, 0)
+        Assert.Equal(0, line.pointOnWhichSide(New sVertexType(2, 0)))
+        Assert.Equal(New RectangleF(0, 0, 4, 0), line.getBoundBox)
+        line.move(1, 2, 0)
+        Assert.Equal(New RectangleF(1, 2, 4, 0), line.getBoundBox)
+        Assert.True(line.modifyExtendToLine(New slineType(8, -5, 8, 5)))
+        Assert.Equal(New RectangleF(1, 2, 7, 0), line.getBoundBox)
+    End Sub
+
+    <Fact>
+    Public Sub splittingAPolylineKeepsItsEndsAndANonCrossingLineLeavesItWhole()
+        Dim open As New sPolylineType()
+        open.addVertex(0, 0) : open.addVertex(4, 0) : open.addVertex(4, 4)
+        Dim pieces As List(Of sPolylineType) = open.splitByLineNew(New slineType(2, -1, 2, 1))
+        Assert.Equal(2, pieces.Count)
+        Assert.Equal("4,4", pieces(1).vertex.Select(Function(v) v.x & "," & v.y).Last)
+
+        Dim square As New sPolylineType() With {.closed = True}
+        square.addVertex(0, 0) : square.addVertex(4, 0) : square.addVertex(4, 4) : square.addVertex(0, 4)
+        Assert.Same(square, square.splitByLineNew(New slineType(10, -1, 10, 1)).Single)
+    End Sub
+
+    <Fact>
+    Public Sub viewportsAndDimensionsFollowAMove()
+        Dim vp As New sViewport("V")
+        vp.setViewportByPoints(New sVertexType(0, 0), New sVertexType(10, 5))
+        ' Moved as any entity is.
+        Dim ent As sEntityGeneric = vp
+        ent.move(2, 3, 0)
+        Assert.Equal(New RectangleF(2, -8, 10, 5), vp.getDrawRectF)
+
+        Dim dm As New sLinearDimension(New sVertexType(0, 0), New sVertexType(4, 0), sLinearDimension.LD_orientation_ALLIGNED, 1, 0.5)
+        Dim box As RectangleF = dm.getBoundBox
+        Using bmp As New Bitmap(10, 10), g As Graphics = Graphics.FromImage(bmp)
+            dm.draw(g, New classEntitiesCollection, 1)
+            Dim x0 As Double = dm.entities.OfType(Of slineType).First.vertex(0).x
+            dm.move(10, 0, 0)
+            dm.draw(g, New classEntitiesCollection, 1)
+            Assert.Equal(x0 + 10, dm.entities.OfType(Of slineType).First.vertex(0).x, 9)
+        End Using
+        Assert.Equal(box.X + 10, dm.getBoundBox.X, 5)
+    End Sub
+
+    <Fact>
+    Public Sub anAngleAcrossNorthIsLabelledOnItsArcAndCountedInItsOrientation()
+        ' Rays at about 354 and 6 degrees from north.
+        Dim clockwise As New sAngularDimension(New sVertexType(0, 0), New sVertexType(-1, 10), New sVertexType(1, 10), sAngularDimension.AD_orientation_CLOCKWISE, 2)
+        Dim counter As New sAngularDimension(New sVertexType(0, 0), New sVertexType(-1, 10), New sVertexType(1, 10), sAngularDimension.AD_orientation_COUNTERCLOCKWISE, 2)
+        Using bmp As New Bitmap(10, 10), g As Graphics = Graphics.FromImage(bmp)
+            clockwise.draw(g, New classEntitiesCollection, 1)
+            counter.draw(g, New classEntitiesCollection, 1)
+        End Using
+        Assert.Equal("11.42°", clockwise.textEnt.text)
+        Assert.True(clockwise.textEnt.insertP.y > 1)
+        Assert.Equal("348.58°", counter.textEnt.text)
+    End Sub
+End Class

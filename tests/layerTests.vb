@@ -57,7 +57,7 @@ Public Class layerTests
         Dim pr As New classProject
         pr.entities.addLayer("WALLS")
         Dim file As String = scratch("layers.txt")
-        IO.File.WriteAllLines(file, {"# tag, name, colour, linetype, on, weight", "W, WALLS, 1, Continuous, OFF, 60", "S" & vbTab & "SUPPORTS" & vbTab & "5" & vbTab & "DASHED" & vbTab & "ON" & vbTab & "0"})
+        IO.File.WriteAllLines(file, {"# tag, name, colour, linetype, on, weight", "W, WALLS, 1, Continuous, OFF, 60", "", "X, SHORT", "S" & vbTab & "SUPPORTS" & vbTab & "5" & vbTab & "DASHED" & vbTab & "ON" & vbTab & "0"})
         pr.initLayersFromFile(pr.entities, file)
         Dim walls As sLayerClass = pr.entities.getLayer("WALLS", False)
         Assert.False(walls.isLayerON)
@@ -91,6 +91,20 @@ Public Class layerTests
                 Assert.Equal(255, {bmp.GetPixel(p.X, p.Y).R, bmp.GetPixel(p.X - 1, p.Y).R, bmp.GetPixel(p.X, p.Y - 1).R}.Max)
             Next
             Assert.Equal(Color.Black.ToArgb, bmp.GetPixel(50, 50).ToArgb)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub topoPointLabelsLeaveOutTheCode()
+        Dim ents As New classEntitiesCollection
+        ents.addTopoPoint(New sTopoPointType(New sVertexType(4, -4)) With {.name = "", .pcode = "WWWW"})
+        Using bmp As New Bitmap(200, 200), g As Graphics = Graphics.FromImage(bmp)
+            g.Clear(Color.White)
+            g.ScaleTransform(18, 18)
+            ents.drawGDI(g, New classDisplayState With {.textscale = 18})
+            Assert.True(inkPixels(bmp, Color.White) > 0)
+            ' The code would be blue text, blended with the white background.
+            Assert.Equal(0, Enumerable.Range(0, 200).SelectMany(Function(y) Enumerable.Range(0, 200).Select(Function(x) bmp.GetPixel(x, y))).Count(Function(c) c.B = 255 And c.R = c.G And c.R < 160))
         End Using
     End Sub
 End Class

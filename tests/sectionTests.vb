@@ -41,7 +41,7 @@ Public Class sectionTests
         Dim p22 As sTopoPointType = pr.entities.topoPoints.Find(Function(p) p.name = "P22")
         Assert.Equal(103.07, p22.position.z)
         Dim file As String = scratch("dtm.xml")
-        pr.saveDTM(file)
+        Assert.True(pr.saveDTM(file))
         Dim again As New classProject
         Assert.True(again.openDTM(file))
         Assert.Equal(50, again.dtm.triangleDictionary.Count)
@@ -98,6 +98,19 @@ Public Class sectionTests
         lines = IO.File.ReadAllLines(file)
         Assert.DoesNotContain("3DFACE", lines)
         Assert.Equal(72, lines.Count(Function(l) l = "TEXT"))
+
+        ' Numbers keep the point as decimal separator where the culture writes a comma.
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("it-IT")
+        Try
+            pr = opened("section.xml")
+            pr.exportDXF(file)
+            Assert.Contains("-5.125", IO.File.ReadAllLines(file))
+            Assert.DoesNotContain(IO.File.ReadAllLines(file), Function(l) l.Contains(","))
+            Assert.DoesNotContain(",", New slineType(0.5, 1.5, 2.5, 3.5, "0", "ByLayer").toDXF())
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>
@@ -139,11 +152,33 @@ Public Class sectionRuleTests
     End Function
 
     <Fact>
-    Public Sub delaunayBoxTakesInTheFirstPoint()
+    Public Sub delaunayBoxTakesInTheFirstPointAndNoEnclosingSlot()
         Dim d As New classDelaunay
         d.importTerrainFromPoints(terrain(1, 1000, 0, 0, 2, 0, 1, 1, 0.5, 0.5))
         d.Triangulate()
         Assert.Equal(5, d.maxTriangles + 1)
+
+        ' Far from the origin the empty enclosing slots would pull the box to (0, 0): the box
+        ' 100..102 by 100..1100 puts the first corner at (101 - 2000, 600 - 1000).
+        d = New classDelaunay
+        d.importTerrainFromPoints(terrain(101, 1100, 100, 100, 102, 100, 101, 101, 100.5, 100.5))
+        d.Triangulate()
+        Assert.Equal({-1899.0, -400.0}, {d.terrainPoints(5).x, d.terrainPoints(5).y})
+    End Sub
+
+    <Fact>
+    Public Sub appendedPointsAndPairBreaklinesEnterTheModel()
+        Dim dtm As New classDTM
+        dtm.importTerrainFromPoints(New List(Of sTopoPointType) From {New sTopoPointType(New sVertexType(0, 0)), New sTopoPointType(New sVertexType(4, 0))}, False)
+        dtm.importTerrainFromPoints(New List(Of sTopoPointType) From {New sTopoPointType(New sVertexType(4, 4)), New sTopoPointType(New sVertexType(0, 4))}, True)
+        Assert.Equal({0, 1, 2, 3}, dtm.terrainIsoPoints.Keys)
+        ' A point pair is a breakline even when no breakline polyline exists.
+        dtm.breaklinePairsSource.Add(New classDTM.dtmEdge(0, 2))
+        dtm.Triangulate()
+        Assert.True(dtm.breakLines.ContainsKey(New classDTM.edgeKey(0, 2)))
+
+        ' A box whose lower corner holds no point still finds the points inside it.
+        Assert.Equal({2}, dtm.sorted.findPointsInRange(New sVertexType(3, 3), New sVertexType(5, 5), False))
     End Sub
 
     <Fact>
@@ -167,6 +202,10 @@ Public Class sectionRuleTests
         Dim env As List(Of sVertexType) = New deepSectionGenerator().generateEnvelope(New List(Of sPolylineType) From {low, high})
         ' The lines cross at (3, 1), which joins the envelope.
         Assert.Equal({"0,3", "2,2", "3,1", "4,1"}, env.Select(Function(v) v.x & "," & v.y))
+        ' A polyline drawn right to left gives the same envelope.
+        low.vertex.Reverse()
+        env = New deepSectionGenerator().generateEnvelope(New List(Of sPolylineType) From {low, high})
+        Assert.Equal({"0,3", "2,2", "3,1", "4,1"}, env.Select(Function(v) v.x & "," & v.y))
     End Sub
 
     <Fact>
@@ -177,6 +216,11 @@ Public Class sectionRuleTests
         trig.pointArray.AddRange({first, New sTopoPointType(New sVertexType(1, 1.0000001)), other, New sTopoPointType(New sVertexType(1, 1))})
         trig.checkDuplicatePoints()
         Assert.Equal({first, other}, trig.pointArray)
+
+        ' Two coincident points of the first list remove their match from the second list once.
+        Dim grid As New List(Of sTopoPointType) From {New sTopoPointType(New sVertexType(0, 0)), New sTopoPointType(New sVertexType(1, 1)), other}
+        trig.checkDuplicatePointsTwoArrays(New List(Of sTopoPointType) From {first, New sTopoPointType(New sVertexType(1, 1))}, grid)
+        Assert.Equal({"0,0", "2,1"}, grid.Select(Function(p) p.position.x & "," & p.position.y))
     End Sub
 
     <Fact>
@@ -208,6 +252,9 @@ Public Class sectionRuleTests
         Assert.Equal(12.5, dtm.getAboveIsoHt(12.0, 0.5), 9)
         Assert.Equal(13.5, dtm.getBelowIsoHt(13.8, 0.5), 9)
         Assert.Equal(13.0, dtm.getBelowIsoHt(13.0, 0.5), 9)
+        ' Below zero the levels are the same multiples.
+        Assert.Equal(-12.0, dtm.getAboveIsoHt(-12.3, 0.5), 9)
+        Assert.Equal(-14.0, dtm.getBelowIsoHt(-13.8, 0.5), 9)
     End Sub
 
     <Fact>
