@@ -90,24 +90,25 @@ Class accessory
     End Sub
     Friend Overridable Function isCompleted() As Boolean
         Dim retFlag As Boolean = False
-        ' Steps needed per type: 4, 6 and 1001 need one, and the other listed types need two.
+        ' Steps needed per type: POINT, RECTANGLE_FIXED and INFO need one, and the other listed types
+        ' need two.
         ' An unlisted type never completes.
         Select Case type
-            Case 4
+            Case sAccesoryType.POINT
                 If cmdStep >= 1 Then retFlag = True
-            Case 1
+            Case sAccesoryType.LINE
                 If cmdStep >= 2 Then retFlag = True
-            Case 3
+            Case sAccesoryType.RECTANGLE
                 If cmdStep >= 2 Then retFlag = True
-            Case 6
+            Case sAccesoryType.RECTANGLE_FIXED
                 If cmdStep >= 1 Then retFlag = True
-            Case 2
+            Case sAccesoryType.POLYLINE
                 If cmdStep >= 2 Then retFlag = True
-            Case 5
+            Case sAccesoryType.CIRCLE
                 If cmdStep >= 2 Then retFlag = True
-            Case 1002
+            Case sAccesoryType.INCLINOMETER_MOVE
                 If cmdStep >= 2 Then retFlag = True
-            Case 1001
+            Case sAccesoryType.INFO
                 If cmdStep >= 1 Then retFlag = True
         End Select
 
@@ -125,8 +126,8 @@ Class accessory
 
 
         Select Case type
-            Case 4
-            Case 1  'czyli nieprzerwana polilinia
+            Case sAccesoryType.POINT
+            Case sAccesoryType.LINE  'czyli nieprzerwana polilinia
 
                 ' Throws and is swallowed until the first vertex exists.
                 Try
@@ -135,7 +136,7 @@ Class accessory
                 Catch ex As Exception
 
                 End Try
-            Case 3
+            Case sAccesoryType.RECTANGLE
                 If cmdStep = 1 Then
                     ' Min and Abs normalise the two corners. For example (0,0) and (10,5) give
                     ' x 0, y -5, width 10, height 5 after the Y flip.
@@ -149,7 +150,7 @@ Class accessory
 
                     End Try
                 End If
-            Case 6
+            Case sAccesoryType.RECTANGLE_FIXED
                 Dim basex As Double = mousevertex.x
                 Dim basey As Double = mousevertex.y
                 ' A fixed-size box anchored at the mouse: size.x is the width and size.y the
@@ -163,7 +164,7 @@ Class accessory
 
                 End Try
 
-            Case 2
+            Case sAccesoryType.POLYLINE
                 Dim plyLine() As PointF = getVertexListAsPointF()
                 If plyLine.Length > 1 Then
                     surf.DrawLines(pen, plyLine)
@@ -173,7 +174,7 @@ Class accessory
                 Catch ex As Exception
                 End Try
 
-            Case 5
+            Case sAccesoryType.CIRCLE
                 Dim d As Double
                 Try
                     ' A circle centred on the first vertex. A mouse at (3,4) from (0,0) gives
@@ -186,7 +187,7 @@ Class accessory
 
                 End Try
 
-            Case 1002
+            Case sAccesoryType.INCLINOMETER_MOVE
                 Try
                     surf.DrawLines(pen, {tempVertexList(0).convert2screenPointF,
                                                mousevertex.convert2screenPointF})

@@ -16,8 +16,8 @@ Class baseClassCLI
     Friend drState As obbeNia.baseclassDrawingUI
     Friend flag_RightClickCommits As Boolean = False
     Friend flag_AddVertexAdvances As Boolean = True
-    Friend LastCommand As Integer = 0
-    Friend activeCommand As Integer = 0
+    Friend LastCommand As Integer = sCommand.NO_COMMAND
+    Friend activeCommand As Integer = sCommand.NO_COMMAND
     Friend activeAccessory As accessory
     Friend eventReceiver As Object
 
@@ -59,7 +59,7 @@ Class baseClassCLI
         ' With repeat the command, accessory and flags stay as they are. Only the collected
         ' points are dropped, so the same command starts over.
         If repeat = False Then
-            activeCommand = 0
+            activeCommand = sCommand.NO_COMMAND
             activeAccessory = Nothing
             flag_RightClickCommits = False
             flag_AddVertexAdvances = True
@@ -118,7 +118,7 @@ Class baseClassCLI
     End Function
 
     Friend Function inCommand() As Boolean
-        If activeCommand = 0 Then
+        If activeCommand = sCommand.NO_COMMAND Then
             Return False
         Else
             Return True

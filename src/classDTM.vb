@@ -310,7 +310,7 @@ Class classDTM
                 Dim e As dtmEdge = bker.Value
                 If e.isSatisfied Then Continue For
                 Dim bkerGeometry As slineType = e.getEdgeLine(terrainIsoPoints)
-                If (bkerGeometry IsNot Nothing) AndAlso bkerGeometry.calcIntersectionWithLineContained(trigEdgeLine, True, 3) IsNot Nothing Then
+                If (bkerGeometry IsNot Nothing) AndAlso bkerGeometry.calcIntersectionWithLineContained(trigEdgeLine, True, slineType.INCLUDE_NONE) IsNot Nothing Then
                     kvp.Value.isAffected = True
                     outlist.Add(kvp.Key)
                 End If

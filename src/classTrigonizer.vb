@@ -88,7 +88,7 @@ Public Class classTrigonizer
 
                     For i = 0 To limB
                         Dim si2 = breakSurface.getSegmentFromIndex(i)
-                        Dim pint = si1.calcIntersectionWithLineContained(si2, True, 3)
+                        Dim pint = si1.calcIntersectionWithLineContained(si2, True, slineType.INCLUDE_NONE)
                         ' Nothing means the two segments do not meet; only real crossings become
                         ' points.
                         If Not pint Is Nothing Then
@@ -142,7 +142,7 @@ Public Class classTrigonizer
 
                 Dim vertSE As slineType = New slineType(rectBound.X, y, rectBound.X + rectBound.Width, y, "0", "ByLayer")
                 ' A single line meets a scan line at most once; Nothing means no crossing.
-                Dim vInt = vsurface.calcIntersectionWithLineContained(vertSE, False, 3)
+                Dim vInt = vsurface.calcIntersectionWithLineContained(vertSE, False, slineType.INCLUDE_NONE)
                 If Not vInt Is Nothing Then
                     breakPointsGrid.Add(New sTopoPointType(vInt))
                 End If

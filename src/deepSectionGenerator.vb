@@ -161,7 +161,7 @@ Public Class deepSectionGenerator
                         Dim s1 = pl1.getSegmentFromIndex(j)
 
                         ' ε) υπολογισμός της τομής τους
-                        Dim vert = s0.calcIntersectionWithLineContained(s1, True, 3)
+                        Dim vert = s0.calcIntersectionWithLineContained(s1, True, slineType.INCLUDE_NONE)
 
                         If vert IsNot Nothing Then
                             Dim strans As New sTopoPointType(vert)

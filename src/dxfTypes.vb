@@ -939,7 +939,7 @@ Public Class sLinearDimension
             txtOffset = textHeight
         End If
 
-        Dim txtAlignment As Integer = 10
+        Dim txtAlignment As Integer = sTextType.ALIGN_BOTTOM_CENTER
 
         Dim txtOffsX As Double = 0
 

@@ -16,8 +16,8 @@ Public Class sAngularDimension
         Me.ray2Vertex = endRayPt
         Me.layer = lay
         Me.color = col
-        ' Any orientation other than 0 or 1 falls back to clockwise.
-        If orient > 1 Or orient < 0 Then orient = 0
+        ' Any other orientation falls back to clockwise.
+        If orient > AD_orientation_COUNTERCLOCKWISE Or orient < AD_orientation_CLOCKWISE Then orient = AD_orientation_CLOCKWISE
         Me.orientation = orient
         Me.dimOffset = offset
     End Sub

@@ -201,7 +201,7 @@ Public Class slineType
             Else
                 cond2 = True
             End If
-            If includesVertices <> 0 Then
+            If includesVertices <> INCLUDE_BOTH Then
                 '
                 ' 0 = INCLUDE_BOTH, NO CHECK
                 '  1 = INCLUDE_START_ONLY,  INTERSECTION MUST BE DIFFERENT FROM END
@@ -212,8 +212,8 @@ Public Class slineType
                 checkEnd = False
                 If xpnt.checkCoincidence(Me.vertex(0), False, 0.000001) Then checkStart = True
                 If xpnt.checkCoincidence(Me.vertex(1), False, 0.000001) Then checkEnd = True
-                If (includesVertices = 3 Or includesVertices = 2) And checkStart Then Return Nothing
-                If (includesVertices = 3 Or includesVertices = 1) And checkEnd Then Return Nothing
+                If (includesVertices = INCLUDE_NONE Or includesVertices = INCLUDE_END_ONLY) And checkStart Then Return Nothing
+                If (includesVertices = INCLUDE_NONE Or includesVertices = INCLUDE_START_ONLY) And checkEnd Then Return Nothing
 
             End If
             If cond1 And cond2 Then Return xpnt

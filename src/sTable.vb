@@ -146,8 +146,8 @@ Public Class sTable
             ' With a header, the rows start 1.2 row heights below the origin, which matches
             ' getHeight.
             baseVertex = New sVertexType(origin.x, origin.y - Me.rowHt * 1.2, 0)
-            ' Alignment 10 is the same code used below for centered cell text.
-            texts.Add(New sTextType(headerText, origin.x + width / 2, origin.y - textHt * 1.4, Me.textHt * 1.2, 0, Me.layer, Me.color) With {.alignment = 10})
+            ' The same alignment is used below for centered cell text.
+            texts.Add(New sTextType(headerText, origin.x + width / 2, origin.y - textHt * 1.4, Me.textHt * 1.2, 0, Me.layer, Me.color) With {.alignment = sTextType.ALIGN_BOTTOM_CENTER})
 
         End If
         Dim bottomVertex = New sVertexType(baseVertex.x, baseVertex.y - (Me.tableContents.Count * Me.rowHt), 0)
@@ -192,7 +192,7 @@ Public Class sTable
                         ' The center is the column start plus half the column width. For example,
                         ' the second of two 20-wide columns gives 20 + 10 = 30.
                         newT.insertP.x = baseVertex.x + offsets(k) + (offsets(k + 1) - offsets(k)) / 2
-                        newT.alignment = 10
+                        newT.alignment = sTextType.ALIGN_BOTTOM_CENTER
                     End If
                 Catch ex As Exception
 
