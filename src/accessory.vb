@@ -154,12 +154,12 @@ Class accessory
                 Dim basex As Double = mousevertex.x
                 Dim basey As Double = mousevertex.y
                 ' A fixed-size box anchored at the mouse: size.x is the width and size.y the
-                ' height, despite the local names.
-                Dim h As Double = size.x
-                Dim w As Double = size.y
+                ' height.
+                Dim w As Double = size.x
+                Dim h As Double = size.y
 
                 Try
-                    surf.DrawRectangles(pen, {New RectangleF(basex, -basey - w, h, w)})
+                    surf.DrawRectangles(pen, {New RectangleF(basex, -basey - h, w, h)})
                 Catch ex As Exception
 
                 End Try

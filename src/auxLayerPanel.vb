@@ -36,10 +36,10 @@ Friend Class auxLayerPanel
                 tempCheckBox.Padding = New Padding(2, 0, 2, 0)
                 tempCheckBox.Width = CheckBoxWidth
                 tempCheckBox.BackColor = l.getColor
-                ' This is darkness, not brightness: one minus the weighted RGB luma. Pure blue
-                ' gives 1 - 0.114 = 0.886, so its text is white.
-                Dim perceivedBrightness As Double = 1 - (0.299 * tempCheckBox.BackColor.R + 0.587 * tempCheckBox.BackColor.G + 0.114 * tempCheckBox.BackColor.B) / 255
-                If perceivedBrightness > 0.5 Then tempCheckBox.ForeColor = Color.White
+                ' One minus the weighted RGB luma. Pure blue gives 1 - 0.114 = 0.886, so its text is
+                ' white.
+                Dim perceivedDarkness As Double = 1 - (0.299 * tempCheckBox.BackColor.R + 0.587 * tempCheckBox.BackColor.G + 0.114 * tempCheckBox.BackColor.B) / 255
+                If perceivedDarkness > 0.5 Then tempCheckBox.ForeColor = Color.White
                 tempCheckBox.Text = l.name
                 ' Checked is set before the handler is attached, so the initial state does not
                 ' toggle any layer.

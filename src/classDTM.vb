@@ -434,13 +434,13 @@ Class classDTM
         Dim lastverno As Int64 = 0
         For Each item As KeyValuePair(Of Int32, dtmTriangle) In triangleDictionary
             Dim triang As dtmTriangle = item.Value
-            ' Despite the name, this is the first level strictly above the lowest vertex.
-            Dim htmaxV As Double = Me.getAboveIsoHt(terrainIsoPoints(triang.v0).z, iso)
+            ' The first level strictly above the lowest vertex.
+            Dim lowestLevel As Double = Me.getAboveIsoHt(terrainIsoPoints(triang.v0).z, iso)
             ' The small excess keeps the top level in the loop despite rounding in the Double
             ' step. Example: z from 12.3 to 13.8 with interval 0.5 gives levels 12.5, 13.0, 13.5.
-            Dim htminV As Double = Me.getBelowIsoHt(terrainIsoPoints(triang.v2).z, iso) + (iso * 0.001)
+            Dim highestLevel As Double = Me.getBelowIsoHt(terrainIsoPoints(triang.v2).z, iso) + (iso * 0.001)
 
-            For ht As Double = htmaxV To htminV Step iso
+            For ht As Double = lowestLevel To highestLevel Step iso
                 Dim is1 As New sIsoSegment
                 Dim pt0 As New sIsoVertex 'this is for 1 2 & 2-3
                 ' Every segment appends exactly two vertices, so isoVertex.Count always equals

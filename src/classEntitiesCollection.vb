@@ -818,15 +818,15 @@ Public Class classEntitiesCollection
         Dim ptsnap As New sVertexType(sX, sY, 0)
         Dim resvrx As New sVertexType(sX, sY, 0)
         Dim ptdist As Double
-        Dim app_flag As Boolean = False
+        Dim found As Boolean = False
         For Each tpt As sTopoPointType In topoPoints
             ptdist = ptsnap.distanceToVertex(tpt.position)
             If ptdist < min_distance Then
                 ' Shrinking min_distance to each hit makes the nearest point win.
-                resvrx.x = tpt.position.x : resvrx.y = tpt.position.y : app_flag = True : min_distance = ptdist
+                resvrx.x = tpt.position.x : resvrx.y = tpt.position.y : found = True : min_distance = ptdist
             End If
         Next
-        If app_flag Then Return resvrx Else Return Nothing
+        If found Then Return resvrx Else Return Nothing
 
     End Function
 

@@ -122,10 +122,10 @@ Public Class classTrigonizer
             ' The last line falls on the right edge only when the width is a multiple of the step:
             ' Left 0, Width 10 and stepV 3 give x = 0, 3, 6, 9.
             For x = rectBound.Left To rectBound.Left + rectBound.Width Step stepV
-                Dim horSE As slineType = New slineType(x, rectBound.Top, x, rectBound.Bottom, "0", "ByLayer")
+                Dim vertSE As slineType = New slineType(x, rectBound.Top, x, rectBound.Bottom, "0", "ByLayer")
 
-                'intersezioni tra poliilinea e segmento orizzontale
-                Dim pointsInt As List(Of sVertexType) = gsurface.calcIntersectPointsWithLine(horSE)
+                'intersezioni tra poliilinea e segmento verticale
+                Dim pointsInt As List(Of sVertexType) = gsurface.calcIntersectPointsWithLine(vertSE)
                 ' A surface can cross one scan line several times; every crossing is kept.
                 For Each vtx In pointsInt
                     breakPointsGrid.Add(New sTopoPointType(vtx))
@@ -140,9 +140,9 @@ Public Class classTrigonizer
         For Each vsurface As slineType In generatorSurfacesVertical
             For y = rectBound.Y To rectBound.Y + rectBound.Height Step stepZ
 
-                Dim vertSE As slineType = New slineType(rectBound.X, y, rectBound.X + rectBound.Width, y, "0", "ByLayer")
+                Dim horSE As slineType = New slineType(rectBound.X, y, rectBound.X + rectBound.Width, y, "0", "ByLayer")
                 ' A single line meets a scan line at most once; Nothing means no crossing.
-                Dim vInt = vsurface.calcIntersectionWithLineContained(vertSE, False, slineType.INCLUDE_NONE)
+                Dim vInt = vsurface.calcIntersectionWithLineContained(horSE, False, slineType.INCLUDE_NONE)
                 If Not vInt Is Nothing Then
                     breakPointsGrid.Add(New sTopoPointType(vInt))
                 End If
@@ -159,8 +159,8 @@ Public Class classTrigonizer
         ' grid columns above it.
         For x = rectBound.Left To rectBound.Left + rectBound.Width Step stepV
 
-            Dim horSE As slineType = New slineType(x, rectBound.Bottom, x, rectBound.Bottom + rectBound.Height, "0", "ByLayer")
-            Dim pint = botSE.calcIntersectionWithLine(horSE)
+            Dim vertSE As slineType = New slineType(x, rectBound.Bottom, x, rectBound.Bottom + rectBound.Height, "0", "ByLayer")
+            Dim pint = botSE.calcIntersectionWithLine(vertSE)
             breakPointsGrid.Add(New sTopoPointType(pint))
 
         Next

@@ -67,13 +67,13 @@ Public Class deepSectionGenerator
         ''' </summary>
         Public Function getPointIndicesList() As List(Of Integer) Implements vertexProvider.getPointIndicesList
 
-            Dim indNulList As New List(Of Integer)
+            Dim indexList As New List(Of Integer)
 
             For index As Integer = 0 To points.Count - 1
-                indNulList.Add(index)
+                indexList.Add(index)
             Next
 
-            Return indNulList
+            Return indexList
         End Function
     End Class
 
@@ -255,11 +255,11 @@ Public Class deepSectionGenerator
         Dim myVBoundary0, myVBoundaryR As slineType
 
         ' η στάθμη του δεξιού κατακόρυφου ορίου
-        Dim expaned_top As Double
+        Dim expanded_top As Double
 
         ' σημεία υποστύλωσης
         Dim tr, bl As sVertexType
-        Dim angle_rad As Double
+        Dim angle_deg As Double
         Dim anch As sVertexType
 
         mybound0 = New sPolylineType() With {.color = 9, .lineWeight = 30}
@@ -301,12 +301,12 @@ Public Class deepSectionGenerator
         ' The right edge rises to the end of the last envelope that outerBound uses: the right
         ' envelope with the right wall, otherwise the mid envelope.
         If useRightWall Then
-            expaned_top = myboundR.vertex(myboundR.maxVertex).y
+            expanded_top = myboundR.vertex(myboundR.maxVertex).y
         Else
-            expaned_top = myboundL.vertex(myboundL.maxVertex).y
+            expanded_top = myboundL.vertex(myboundL.maxVertex).y
         End If
 
-        myVBoundaryR = New slineType(piRight, piBottom, piRight, expaned_top)
+        myVBoundaryR = New slineType(piRight, piBottom, piRight, expanded_top)
 
         generatorSurfacesVertical.Add(myVBoundary0)
         generatorSurfacesVertical.Add(myVBoundaryR)
@@ -375,13 +375,13 @@ Public Class deepSectionGenerator
         For Each gt As deepSectionGenerator.generatorSupport In supports
             ' The value is 360 - (angle + 90). For example, angle 0 gives 270 and angle 30 gives
             ' 240.
-            angle_rad = 360 - (gt.angle + 90)
+            angle_deg = 360 - (gt.angle + 90)
 
             anch = New sVertexType(gt.x, gt.y)
             ' tr and bl use the same angle and differ only in the distance argument. With Lfree 2
             ' and Lfix 3, they pass 2 and 5.
-            tr = anch.themA_deg(angle_rad, gt.Lfree)
-            bl = anch.themA_deg(angle_rad, gt.Lfree + gt.Lfix)
+            tr = anch.themA_deg(angle_deg, gt.Lfree)
+            bl = anch.themA_deg(angle_deg, gt.Lfree + gt.Lfix)
 
             ' A support is the three-point line anch, tr, bl, and it goes into generatorSurfaces,
             ' not into the breaklines.

@@ -149,17 +149,17 @@ Public Class sAngularDimension
         lines.Add(r2)
 
         ' This chord is only used to test whether the label fits between the arc ends.
-        Dim ltemp As New sLineType(v1, v2, "0", "ByLayer")
+        Dim chord As New sLineType(v1, v2, "0", "ByLayer")
 
         'black magic constants to export as variables
         Dim arrowAngle As Double = 45
-        Dim arrowLenght As Integer = 10
+        Dim textAlignment As Integer = sTextType.ALIGN_BOTTOM_CENTER
         Dim backOffset As Double = 0
         Dim framedBackOffset As Double = 0
 
         'increase 
-        If ltemp.length() < textvalue.Length * Me.textHeight * 0.7 Then
-            arrowLenght = 1
+        If chord.length() < textvalue.Length * Me.textHeight * 0.7 Then
+            textAlignment = 1
             backOffset = Me.textHeight / 2
             ' Past 180 degrees the label is also shifted left by its estimated width.
             If delta > 180 Then framedBackOffset = textvalue.Length * Me.textHeight * 0.7
@@ -167,9 +167,8 @@ Public Class sAngularDimension
             arrowAngle = -arrowAngle
         End If
         Me.textEnt = New sTextType(textvalue, textStart.x - framedBackOffset, textStart.y - backOffset, Me.textHeight, trot, Me.layer, Me.color)
-        ' arrowLenght doubles as the text alignment code: 10 normally, 1 when the label does not
-        ' fit.
-        Me.textEnt.alignment = arrowLenght
+        ' The label is centred normally, and takes alignment 1 when it does not fit.
+        Me.textEnt.alignment = textAlignment
 
         ' Each arrow head is two strokes of one text height, opened by arrowAngle at each arc end.
         Dim arrowL1 = New sLineType(v1, v1.themA_deg(a1 - 180 - arrowAngle, s), "DIMENSIONS", "ByLayer")

@@ -43,7 +43,7 @@ Public Class sCircleType
     ''' This returns Nothing, not an empty list, when there is no intersection or infinitely many,
     ''' so callers must check for Nothing.
     ''' </summary>
-    Friend Function intersectWithCirce(ByRef interCircle As sCircleType) As List(Of sVertexType)
+    Friend Function intersectWithCircle(ByRef interCircle As sCircleType) As List(Of sVertexType)
         Dim x0, y0, x1, y1, d, a, h, x2, y2, xi, yi, xi_ As Double
         Dim Pi, Pi_ As sVertexType
         Dim Output As New List(Of sVertexType)

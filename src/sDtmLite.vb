@@ -126,9 +126,9 @@ Public Class sDtmLite
     ''' </summary>
     Friend Function exportToXML(ByVal filename As String) As Boolean
         Try
-            Dim fstream As System.Xml.Serialization.XmlSerializer = New System.Xml.Serialization.XmlSerializer(Me.GetType)
+            Dim writer As System.Xml.Serialization.XmlSerializer = New System.Xml.Serialization.XmlSerializer(Me.GetType)
             Using file As New System.IO.StreamWriter(filename)
-                fstream.Serialize(file, Me)
+                writer.Serialize(file, Me)
             End Using
             Return True
 

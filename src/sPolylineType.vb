@@ -714,7 +714,7 @@ Public Class sPolylineType
 
     End Sub
 
-    Public Function renderLineHatch(ByVal txtHt As Double, ByVal angleDeg As Double, ByVal layerName As String) As sSimpleBlock
+    Public Function renderLineHatch(ByVal spacing As Double, ByVal angleDeg As Double, ByVal layerName As String) As sSimpleBlock
         ' A Nothing or empty layer name falls back to this polyline's layer.
         If layerName = Nothing Then layerName = layer
         Dim box As RectangleF
@@ -730,9 +730,9 @@ Public Class sPolylineType
         Dim offsets As Double
         ' The line count spans the bounding-box diagonal. A 10 by 10 box with spacing 1 has a
         ' diagonal of about 14.14, so offsets 0 to 14 give 15 lines from the top-left corner.
-        For offsets = 0 To Math.Sqrt((box.Height ^ 2 + box.Width ^ 2)) / txtHt
+        For offsets = 0 To Math.Sqrt((box.Height ^ 2 + box.Width ^ 2)) / spacing
             Dim segOffset As slineType
-            segOffset = segFirst.calcOffset(offsets * txtHt)
+            segOffset = segFirst.calcOffset(offsets * spacing)
             Dim i As Integer
             For i = 0 To 0
                 inters = calcIntersectPointsWithLine(segOffset)

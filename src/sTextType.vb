@@ -41,7 +41,7 @@ Public Class sTextType
 
         ' Keeps the current transform so it can be restored after the translate and rotate.
         ' Otherwise later entities would be drawn shifted.
-        Dim newXform As System.Drawing.Drawing2D.Matrix = surf.Transform
+        Dim origTrans As System.Drawing.Drawing2D.Matrix = surf.Transform
         Dim font_new As System.Drawing.Font = caller.getFont(Me.ht * 1.0F)
         surf.TranslateTransform(Me.insertP.x, -Me.insertP.y)
         If Me.rotation <> 0 Then surf.RotateTransform(-Val(Me.rotation))
@@ -65,7 +65,7 @@ Public Class sTextType
                              deltaX, CSng(-containerSize.Height * 0.815))
         Catch ex As Exception
         End Try
-        surf.Transform = newXform
+        surf.Transform = origTrans
 
 
     End Function

@@ -297,25 +297,25 @@ Module sg_helper
         ' Every entry is scanned, even after an exact match. Nothing later can beat distance 0
         ' under the strict test below, so the first exact match stands.
         For i As Integer = 0 To 255
-            Dim amp As Color = DXFcolors(i)
+            Dim paletteColor As Color = DXFcolors(i)
             ' Channels are weighted equally and their differences are added, not squared, so one
             ' large miss counts the same as several small ones. For example, (100,100,100) scores
             ' 15 against 252 (105,105,105), 39 against 57, 137 and 217, and 60 against 251, so it
             ' returns 252.
-            Dim dR As Integer = Math.Abs(Rx - amp.R)
-            Dim dG As Integer = Math.Abs(Gx - amp.G)
-            Dim dB As Integer = Math.Abs(Bx - amp.B)
+            Dim dR As Integer = Math.Abs(Rx - paletteColor.R)
+            Dim dG As Integer = Math.Abs(Gx - paletteColor.G)
+            Dim dB As Integer = Math.Abs(Bx - paletteColor.B)
             ' This is the sum of absolute channel differences, from 0 to 765. For (200,30,30),
             ' entry 12 (189,0,0) scores 11+30+30 = 71. Entries 22 (189,46,0) and 242 (189,0,46)
             ' both score 11+16+30 = 57, the lowest in the table, and 22 wins because it comes
             ' first.
-            Dim temp As Integer = dR + dG + dB
+            Dim colorDistance As Integer = dR + dG + dB
             ' The strict less-than keeps the first index on a tie, and the table repeats seven
             ' colours: 10, 50, 90, 130, 170, 210 and 255 equal entries 1 to 7. Pure red therefore
             ' returns 1, never 10, and white returns 7, never 255. A less-or-equal test here would
             ' flip every such result to the later copy.
-            If temp < low Then
-                low = temp
+            If colorDistance < low Then
+                low = colorDistance
                 closest = i
             End If
         Next
