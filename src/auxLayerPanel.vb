@@ -14,14 +14,13 @@ Friend Class auxLayerPanel
 
     Sub New(ByVal parentObject As Object, ByVal layerCollection As Collection, Optional ByVal loc_X As Integer = 0, Optional ByVal loc_Y As Integer = 0, Optional ByVal width As Integer = 220, Optional ByVal height As Integer = 400)
 
-        Dim CheckBoxWidth As Integer = width
         If IsNothing(Me.layersPanel) Then
             Me.layersPanel = New FlowLayoutPanel
             Me.layersCol = layerCollection
             Me.layersPanel.BackColor = Color.DarkGray
             Me.layersPanel.Location = New Point(loc_X, loc_Y)
             Me.layersPanel.Height = height
-            Me.layersPanel.Width = CheckBoxWidth + 30
+            Me.layersPanel.Width = width + 30
             Me.layersPanel.FlowDirection = FlowDirection.TopDown
             Me.layersPanel.Padding = New Padding(2, 0, 2, 0)
             Me.layersPanel.AutoScroll = True
@@ -34,7 +33,7 @@ Friend Class auxLayerPanel
             For Each l As sLayerClass In layerCollection
                 tempCheckBox = New CheckBox
                 tempCheckBox.Padding = New Padding(2, 0, 2, 0)
-                tempCheckBox.Width = CheckBoxWidth
+                tempCheckBox.Width = width
                 tempCheckBox.BackColor = l.getColor
                 ' One minus the weighted RGB luma. Pure blue gives 1 - 0.114 = 0.886, so its text is
                 ' white.

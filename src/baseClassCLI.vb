@@ -41,9 +41,7 @@ Class baseClassCLI
     ''' Splits on spaces and commas and drops empty pieces, so "10, 20" gives {"10", "20"}.
     ''' </summary>
     Public Function tokenize(command_line As String) As String()
-        Dim tokens As String()
-        tokens = command_line.Split({" "c, ","c}, StringSplitOptions.RemoveEmptyEntries)
-        Return tokens
+        Return command_line.Split({" "c, ","c}, StringSplitOptions.RemoveEmptyEntries)
     End Function
 
     Public Sub repeatLastCommand()
@@ -131,11 +129,10 @@ Class baseClassCLI
         ' The snap point is recomputed on every redraw before the pointer is drawn. The base
         ' getSnapPoint returns Nothing, which clears snapped.
         getPointer().setSnapPoint(getSnapPoint(getPointer().snapType))
-        Dim localSurf As Graphics = surf
         If Not IsNothing(activeAccessory) Then
-            activeAccessory.draw(localSurf, drState)
+            activeAccessory.draw(surf, drState)
         End If
-        getPointer().draw(localSurf)
+        getPointer().draw(surf)
     End Sub
 
     Public Overridable Function dispatcher(ByVal command_line As String) As Boolean

@@ -70,7 +70,6 @@ Class classDTM
     ''' </summary>
     Friend Sub importFromDTMlite(ByRef dtmLite As obbeNia.sDtmLite)
         terrainIsoPoints.Clear()
-        Dim k As Integer = 0
         For Each l As obbeNia.sDtmVertexL In dtmLite.vertexList
             Dim j As New obbeNia.classDTM.sIsoVertex
             j.id = l.id
@@ -78,8 +77,7 @@ Class classDTM
             j.x = l.x
             j.y = l.y
             j.z = l.z
-            Dim v0 As obbeNia.classDTM.sIsoVertex = j
-            terrainIsoPoints.Add(v0.id, v0)
+            terrainIsoPoints.Add(j.id, j)
         Next
         triangleDictionary.Clear()
         For Each lt As sDtmTriangleL In dtmLite.triangleList
@@ -89,8 +87,7 @@ Class classDTM
             t.type = 2
             ' calculateIso needs v0.z <= v1.z <= v2.z, as Triangulate leaves them.
             t.sortTriangleVectors(terrainIsoPoints)
-            Dim trigg As obbeNia.classDTM.dtmTriangle = t
-            triangleDictionary.Add(trigg.id, trigg)
+            triangleDictionary.Add(t.id, t)
         Next
         ' Edges must be registered before getAffectedEdges, which reads edgeDictionary.
         Call populateEdgeDictionary()
@@ -114,8 +111,7 @@ Class classDTM
         For Each l As sTopoPointType In pointArray
             Dim j As New sIsoVertex(l)
             j.id = k
-            Dim v0 As sIsoVertex = j
-            terrainIsoPoints.Add(v0.id, v0)
+            terrainIsoPoints.Add(j.id, j)
             k += 1
         Next
         flagDTMInitialized = False
@@ -413,8 +409,7 @@ Class classDTM
             b.x = v.x
             b.y = v.y
             b.z = v.z
-            Dim v0 As sDtmVertexL = b
-            dtmOutput.vertexList.Add(v0)
+            dtmOutput.vertexList.Add(b)
         Next
         dtmOutput.initialize()
         Return dtmOutput
@@ -442,23 +437,20 @@ Class classDTM
 
             For ht As Double = lowestLevel To highestLevel Step iso
                 Dim is1 As New sIsoSegment
-                Dim pt0 As New sIsoVertex 'this is for 1 2 & 2-3
                 ' Every segment appends exactly two vertices, so isoVertex.Count always equals
                 ' lastverno and the segment indices point into it.
-                pt0 = getHtpt(terrainIsoPoints(triang.v0), terrainIsoPoints(triang.v2), ht)
+                Dim pt0 As sIsoVertex = getHtpt(terrainIsoPoints(triang.v0), terrainIsoPoints(triang.v2), ht)
                 l2.Add(pt0)
                 is1.v0 = lastverno
                 lastverno += 1
 
                 If ht < terrainIsoPoints(triang.v1).z Then
-                    Dim ptv As New sIsoVertex
-                    ptv = getHtpt(terrainIsoPoints(triang.v0), terrainIsoPoints(triang.v1), ht)
+                    Dim ptv As sIsoVertex = getHtpt(terrainIsoPoints(triang.v0), terrainIsoPoints(triang.v1), ht)
                     l2.Add(ptv)
                     is1.fillP = triang.v0
                     is1.v1 = lastverno
                 Else
-                    Dim ptv As New sIsoVertex
-                    ptv = getHtpt(terrainIsoPoints(triang.v1), terrainIsoPoints(triang.v2), ht)
+                    Dim ptv As sIsoVertex = getHtpt(terrainIsoPoints(triang.v1), terrainIsoPoints(triang.v2), ht)
                     l2.Add(ptv)
                     is1.fillP = triang.v2
                     is1.v1 = lastverno
@@ -555,9 +547,6 @@ Class classDTM
     ''' </summary>
     Public Sub render()
         dtmBlock = New classEntitiesCollection
-        Dim trigPen As New Pen(Color.FromArgb(255, 100, 100, 80), 0.0)
-        Dim trigBrush As New SolidBrush(Color.DeepSkyBlue)
-        Dim trigFillMode As Drawing2D.FillMode = FillMode.Winding
 
         triangleEntities = New sSimpleBlock("TRIANGLES", "ByLayer")
         For Each lines As sPolylineType In breaklineEntitiesSource
@@ -625,8 +614,6 @@ Class classDTM
             dtmBlock.addPolyline(bndry)
         End If
         dtmBlock.addSimpleBlock(triangleEntities)
-        trigPen.Dispose()
-        trigBrush.Dispose()
         cacheDirty = False
     End Sub
 
@@ -672,8 +659,7 @@ Class classDTM
     ''' gives 12.5. The remainder is taken upward from the multiple below, so -12.3 gives -12.0.
     ''' </summary>
     Public Function getAboveIsoHt(ByVal ht As Double, ByVal isodiastash As Double) As Double
-        Dim aboveHt As Double = ht - (((ht Mod isodiastash) + isodiastash) Mod isodiastash) + isodiastash
-        Return aboveHt
+        Return ht - (((ht Mod isodiastash) + isodiastash) Mod isodiastash) + isodiastash
     End Function
 
     ''' <summary>
@@ -681,8 +667,7 @@ Class classDTM
     ''' gives 13.5, and -13.8 gives -14.0.
     ''' </summary>
     Public Function getBelowIsoHt(ByVal ht As Double, ByVal isodiastash As Double) As Double
-        Dim aboveHt As Double = Convert.ToInt32(((ht - (((ht Mod isodiastash) + isodiastash) Mod isodiastash)) * 100)) / 100
-        Return aboveHt
+        Return Convert.ToInt32(((ht - (((ht Mod isodiastash) + isodiastash) Mod isodiastash)) * 100)) / 100
     End Function
 
     ''' <summary>
@@ -691,8 +676,7 @@ Class classDTM
     ''' </summary>
     Public Function getColorBetween(ByVal ht As Double, ByVal htMin As Double, ByVal htMax As Double) As SolidBrush
         Dim clrBase As Integer = CInt(200 * ((ht - htMin) / (htMax - htMin)))
-        Dim outSB As New SolidBrush(Color.FromArgb(255, clrBase + 20, clrBase + 50, clrBase))
-        Return outSB
+        Return New SolidBrush(Color.FromArgb(255, clrBase + 20, clrBase + 50, clrBase))
     End Function
 
     ''' <summary>
@@ -906,8 +890,7 @@ Class classDTM
         End Function
 
         Friend Function getKey() As edgeKey
-            Dim k As New edgeKey(v0, v1)
-            Return k
+            Return New edgeKey(v0, v1)
         End Function
 
         ''' <summary>
@@ -1064,8 +1047,7 @@ Class classDTM
         End Function
 
         Friend Overloads Function getArea(ByRef terrainPoints As Dictionary(Of Int32, sIsoVertex)) As Double
-            Dim tr = Me.getTrianglePoly(terrainPoints)
-            Return tr.getArea
+            Return Me.getTrianglePoly(terrainPoints).getArea
         End Function
 
         ''' <summary>

@@ -502,9 +502,7 @@ Public Class sDtmTriangleL
     Friend Function getCentroid(ByRef terrainPoints As List(Of sDtmVertexL)) As sVertexType
 
         ' Builds a temporary polyline on each call; results are not cached.
-        Dim treePoly As sPolylineType = getTrianglePoly(terrainPoints)
-
-        Return treePoly.getCentroid
+        Return getTrianglePoly(terrainPoints).getCentroid
 
     End Function
 
@@ -514,8 +512,7 @@ Public Class sDtmTriangleL
     ''' <returns></returns>
     Friend Function getArea(ByRef terrainPoints As List(Of sDtmVertexL)) As Double
 
-        Dim treePoly As sPolylineType = getTrianglePoly(terrainPoints)
-        Return treePoly.getArea
+        Return getTrianglePoly(terrainPoints).getArea
 
 
     End Function

@@ -65,8 +65,6 @@ Public Class classEntitiesCollection
     Public Function getPenFromAttributes(ent As sEntityGeneric, baseScale As Double) As Pen
         Dim thecolor As String = ent.color ' color 'n.b. Val('white')=0 : Val('256')=256
 
-        Dim coloralias As Integer = Val(ent.color)
-
         Dim thislineweight As Single
         Const lwFactor As Single = 15
 
@@ -740,12 +738,10 @@ Public Class classEntitiesCollection
         Dim cmdFile As IO.StreamReader = Nothing
         Try
             Dim outcoll As New Collection
-            Const nfields As Integer = 5
 
             Dim tempStr() As String
             Dim stLine As String
             cmdFile = New IO.StreamReader(filename)
-            Dim fields(nfields - 1) As String
 
             Dim n As Integer
 

@@ -57,9 +57,7 @@ Public Class deepSectionGenerator
 
         Public Function getPointByIndex(ByVal index As Integer) As searchableByPosition Implements vertexProvider.getPointByIndex
 
-            Dim pt As searchableByPosition = points(index)
-
-            Return pt
+            Return points(index)
         End Function
 
         ''' <summary>
@@ -164,9 +162,7 @@ Public Class deepSectionGenerator
                         Dim vert = s0.calcIntersectionWithLineContained(s1, True, slineType.INCLUDE_NONE)
 
                         If vert IsNot Nothing Then
-                            Dim strans As New sTopoPointType(vert)
-
-                            expectedVertexList.Add(strans)
+                            expectedVertexList.Add(New sTopoPointType(vert))
                         End If
                     Next
                 Next
@@ -179,10 +175,7 @@ Public Class deepSectionGenerator
         ' id keeps the position in expectedVertexList, so each point can still be found after
         ' sorting.
         For i = 0 To expectedVertexList.Count - 1
-            Dim tmpStrans As sTopoPointType = expectedVertexList(i)
-            Dim indVa As New vertex3DBinarySearch.indexedVertex(tmpStrans.position, i)
-
-            indVertexList.Add(indVa)
+            indVertexList.Add(New vertex3DBinarySearch.indexedVertex(expectedVertexList(i).position, i))
         Next
 
         ' List.Sort is not stable, so points with equal x come out in any order. The maximum taken
@@ -421,9 +414,7 @@ Public Class deepSectionGenerator
             Dim reader As System.Xml.Serialization.XmlSerializer = New System.Xml.Serialization.XmlSerializer(GetType(deepSectionGenerator))
 
             Using file As New System.IO.StreamReader(filename)
-                Dim overview As deepSectionGenerator = CType(reader.Deserialize(file), deepSectionGenerator)
-
-                Return overview
+                Return CType(reader.Deserialize(file), deepSectionGenerator)
             End Using
 
         Catch ex As Exception

@@ -630,7 +630,6 @@ Public Class sLinearDimension
         Dim ver2 = New sVertexType
 
         Dim jag As slineType
-        Dim line As slineType
         Dim lineOff As slineType
 
         Dim midP As sVertexType = getMidPoint()
@@ -658,7 +657,6 @@ Public Class sLinearDimension
 
         End Select
 
-        line = New slineType(x1, y1, x2, y2, layer, "ByLayer")
         jag = New slineType(ver1, ver2, layer, "ByLayer")
 
         lineOff = jag.calcOffset(dimOffset)
@@ -686,8 +684,7 @@ Public Class sLinearDimension
     ''' Ritorna il punto medio dell'asse cui il testo dovrebbe riferirsi
     ''' </summary>
     Public Function getMidPoint() As sVertexType
-        Dim mid As New sVertexType(vertex(0).x + (vertex(1).x - vertex(0).x) / 2, vertex(0).y + (vertex(1).y - vertex(0).y) / 2, 0)
-        Return mid
+        Return New sVertexType(vertex(0).x + (vertex(1).x - vertex(0).x) / 2, vertex(0).y + (vertex(1).y - vertex(0).y) / 2, 0)
     End Function
 
     Friend Overrides Sub move(ByVal dx As Double, ByVal dy As Double, ByVal dz As Double)

@@ -76,8 +76,6 @@ Public Class sDtmLite
     ''' </summary>
     ''' <returns>false</returns>
     Friend Function generateVertexDictionary() As Boolean
-        ' This always returns False, because retVal is never assigned.
-        Dim retVal As Boolean
 
         ' σβήσιμο του vertexDictionary εάν υπάρχει
         vertexDictionary.Clear()
@@ -94,7 +92,7 @@ Public Class sDtmLite
             End If
         Next
 
-        Return retVal
+        Return False
     End Function
 
     Public Function getVertexByIndex(ByVal index As Integer) As sDtmVertexL

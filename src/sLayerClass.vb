@@ -94,7 +94,6 @@ Public Class sLayerClass
     Friend Function toString() As String
 
 
-        Dim outS As String = ""
         Dim myBuilder As New Text.StringBuilder
         myBuilder.Append((Me.tag & ", ").PadRight(22))
         myBuilder.Append((Me.name & ", ").PadRight(25))
@@ -112,9 +111,7 @@ Public Class sLayerClass
         Else
             myBuilder.Append(Me.lineWeight.ToString)
         End If
-        outS = myBuilder.ToString
-
-        toString = outS
+        toString = myBuilder.ToString
 
     End Function
     Private _linetype As String

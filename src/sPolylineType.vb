@@ -624,7 +624,6 @@ Public Class sPolylineType
             polyClose.closed = closed
             vpos = 0
             polyClose.addVertex(vertex(0).clone)
-            Dim alreadyStarted As Boolean = False
             For i = 0 To interPos(0)
                 polyClose.addVertex(vertex(i).clone)
             Next

@@ -125,7 +125,6 @@ Public Class sTable
         texts.Clear()   'remove previous graphics
 
 
-        Dim rh = Me.rowHt
 
         'calc columns offsets
         Dim offsets(Me.columnCount + 1) As Object
@@ -183,7 +182,7 @@ Public Class sTable
                 ' The default left-aligned position is the column start plus one row height as a
                 ' margin.
                 Dim newT As New sTextType(rowstring(k),
-                                          baseVertex.x + offsets(k) + rh, _
+                                          baseVertex.x + offsets(k) + rowHt, _
                                           baseVertex.y - rowHt * i - Me.textHt * 1.2, Me.textHt, 0, Me.layer, Me.color)
 
                 ' If centering fails, the text keeps its left-aligned position.

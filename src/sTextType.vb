@@ -44,10 +44,9 @@ Public Class sTextType
         Dim origTrans As System.Drawing.Drawing2D.Matrix = surf.Transform
         Dim font_new As System.Drawing.Font = caller.getFont(Me.ht * 1.0F)
         surf.TranslateTransform(Me.insertP.x, -Me.insertP.y)
-        If Me.rotation <> 0 Then surf.RotateTransform(-Val(Me.rotation))
+        If Me.rotation <> 0 Then surf.RotateTransform(-Me.rotation)
         Dim mybrush As SolidBrush = caller.getBrushFromColor(Me.color, Me.layer, 255)
-        Dim containerSize As New SizeF
-        containerSize = surf.MeasureString(Me.text, _
+        Dim containerSize As SizeF = surf.MeasureString(Me.text, _
                 font_new, New PointF(0.0F, 0.0F), StringFormat.GenericTypographic)
 
         Dim deltaX As Single = 0.0R

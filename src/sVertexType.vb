@@ -121,13 +121,11 @@ Public Class sVertexType
     ''' Transform into screen coordinates
     ''' </summary>
     Friend Function convert2screenPointF() As PointF
-        Dim pF As New PointF(x, -y)
-        Return pF
+        Return New PointF(x, -y)
     End Function
 
     Friend Function convert2offsetScreenPointF(ByVal dx As Double, ByVal dy As Double) As PointF
-        Dim pF As New PointF(x + dx, -y - dy)
-        Return pF
+        Return New PointF(x + dx, -y - dy)
     End Function
 
     ''' <summary>
@@ -191,7 +189,7 @@ Public Class sVertexType
         r.distance = Math.Sqrt(Dx ^ 2 + Dy ^ 2)
         ' Any Dy within 1e-7 of zero is treated as horizontal, which keeps Dx / Dy away from
         ' near-zero division.
-        If CDbl(Math.Abs(Dy)) < CDbl(0.0000001) Then
+        If Math.Abs(Dy) < 0.0000001 Then
             If Dx = 0 Then r.setAngleRad(0)
             If Dx > 0 Then r.setAngleRad(-Math.PI / 2.0)
             If Dx < 0 Then r.setAngleRad(-3 * Math.PI / 2.0)
@@ -205,7 +203,7 @@ Public Class sVertexType
                 End If
             Else
                 gamma = Math.Atan(Dx / Dy)
-                If CDbl(Math.Abs(Dx)) < CDbl(0.0000001) Then
+                If Math.Abs(Dx) < 0.0000001 Then
                     r.setAngleRad(Math.PI)
                 Else
                     r.setAngleRad(Math.PI - gamma)

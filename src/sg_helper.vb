@@ -280,12 +280,11 @@ Module sg_helper
         DXFcolors(254) = System.Drawing.Color.FromArgb(190, 190, 190)
         DXFcolors(255) = System.Drawing.Color.FromArgb(255, 255, 255)
 
-        Dim cmyk As Color = inColor
         ' Only R, G and B are read and alpha is ignored, so a transparent colour maps the same as
         ' its opaque version. Color.Empty reads as (0,0,0) and returns 0.
-        Dim Rx As Integer = cmyk.R
-        Dim Gx As Integer = cmyk.G
-        Dim Bx As Integer = cmyk.B
+        Dim Rx As Integer = inColor.R
+        Dim Gx As Integer = inColor.G
+        Dim Bx As Integer = inColor.B
         ' Black input matches entry 0 with distance 0 on the first pass, so it returns 0, never
         ' one of the greys at 250 to 254.
         Dim closest As Integer = 0
