@@ -1,7 +1,6 @@
 Option Explicit On
 
 Imports System.Drawing.Drawing2D
-Imports dxSectionTriangulator.obbeNia.ground
 
 ''' <summary>
 ''' 1. рисовать в поле PictureBox
@@ -29,7 +28,7 @@ Public MustInherit Class baseclassDrawingUI
     Friend picBoxRef As PictureBox
     Friend contextMenuMan As classContextMenuManager
     Friend layersPanel As auxLayerPanel
-    Friend gotFocus As Object = False
+    Friend gotFocus As Boolean = False
     Friend flagKeyDownCTRL As Boolean = False
     Friend flagAllowPan As Boolean = True
     Friend flagAllowZoom As Boolean = True
@@ -299,7 +298,6 @@ Public MustInherit Class baseclassDrawingUI
         AddHandler picBox.Resize, AddressOf drawing_Resize
         AddHandler picBox.MouseEnter, AddressOf drawing_MouseEnter
         AddHandler picBox.Paint, AddressOf drawing_Paint
-        AddHandler picBox.MouseEnter, AddressOf drawing_MouseEnter
         AddHandler picBox.MouseLeave, AddressOf drawing_MouseLeave
         AddHandler picBox.PreviewKeyDown, AddressOf drawing_PreviewKeyDown
         Me.w_height = picBoxRef.Height

@@ -1,5 +1,4 @@
 Option Explicit On
-Imports dxSectionTriangulator.obbeNia.ground
 
 ''' <summary>
 ''' Base of a project: owns the entities, block definitions, overlays and viewports and draws

@@ -1,5 +1,3 @@
-Imports dxSectionTriangulator.vertex3DBinarySearch
-
 ''' <summary>
 ''' Collects the surfaces, walls and supports, and generateFromProperties turns them into
 ''' outerBound, generatorSurfaces, generatorSurfacesVertical and generatorBreaklines. XmlSerializer

@@ -1,6 +1,3 @@
-Imports dxSectionTriangulator.tools
-
-
 Public Class sHatchType
     Inherits sPolylineType
 

@@ -44,7 +44,7 @@ Public Class sLayerClass
     Public Property isLayerFrozen As Boolean = False
     Public Property isLayerLocked As Boolean = False
 
-    Public Property flagDefaultLinetype As Object = True
+    Public Property flagDefaultLinetype As Boolean = True
 
     Public Sub New()
         name = "0"
