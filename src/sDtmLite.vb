@@ -76,7 +76,6 @@ Public Class sDtmLite
     ''' </summary>
     ''' <returns>false</returns>
     Friend Function generateVertexDictionary() As Boolean
-
         ' σβήσιμο του vertexDictionary εάν υπάρχει
         vertexDictionary.Clear()
 

@@ -125,7 +125,6 @@ Public Class sTable
         texts.Clear()   'remove previous graphics
 
 
-
         'calc columns offsets
         Dim offsets(Me.columnCount + 1) As Object
         ' With width 40 and 2 columns the offsets are 0, 20 and 40. The extra last slot is left
